@@ -429,7 +429,7 @@ namespace FITSIO
         /// </summary>
         /// <param name="keys"></param>
         /// <returns></returns>
-        public bool Exists(string[] keys)
+        public bool Exists(params string[] keys)
         {
             foreach (string str in keys)
             {
