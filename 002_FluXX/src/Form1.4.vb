@@ -492,7 +492,7 @@ Partial Public Class Form1
                 ' Convert xisf file to FITS
                 Me.Cursor = Cursors.WaitCursor
                 s = workingDirectory & IO.Path.GetFileNameWithoutExtension(filename) & ".fit"
-                Dim x As New ImageData.XISFReader
+                Dim x As New XISFReader
                 x.read(filename)
                 If x.buffer Is Nothing Then
                     wrt("XISF file read error")

@@ -888,7 +888,7 @@ Public Class FormImage
 
 	Private Sub btnRot_Click(sender As Object, e As EventArgs) Handles btnRot.Click
 		If vbx.Geometry = View.ImageFlip.None Then
-            vbx.Geometry = View.ImageFlip.InverseDiagonal
+            vbx.Geometry = View.ImageFlip.Rotate
         Else
 			vbx.Geometry = View.ImageFlip.None
 		End If

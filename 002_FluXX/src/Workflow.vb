@@ -144,7 +144,7 @@ Public Class Workflow
             wfi.ErrorCode = 0
             wfi.ErrorMessage = String.Empty
             RaiseEvent onSchedule(Me, wfi)
-            wfi.Proc(wfi)
+            wfi.Proc.Invoke(wfi)
             ' Only positive codes stop the loop. Zero and negative codes count as success.
             If wfi.ErrorCode > 0 Then
               RaiseEvent errorExit(Me, wfi)

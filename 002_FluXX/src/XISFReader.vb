@@ -428,7 +428,7 @@ Public Class XISFReader : Implements IDisposable
             If metadata.CreatorOS = "Windows" Then
                 If Attributes.colorSpace = "Gray" Then
                     If wordLen > 0 Then
-                        Dim outFile As New FITSImage(BitpixNums.Float, columns, rows)
+                        Dim outFile As New FITSImage(BitpixNums.BITPIX_FLOAT, columns, rows)
                         outFile.SaveDirect(filename, getNormalizedPixelArray, overwrite)
                     Else
                         Throw New Exception("The sampleformat '" & sampleFormat & "' is not supported")

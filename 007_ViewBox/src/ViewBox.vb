@@ -566,7 +566,7 @@ Public Class ViewBox
         ' zoom 2 the canvas x is 138.
         If Geometry = ImageFlip.Horizontal Then
             x = view_.Width - x - 1
-        ElseIf Geometry = ImageFlip.HorizontalAndVertical Then
+        ElseIf Geometry = ImageFlip.Rotate Then
             x = view_.Width - x - 1
             y = view_.Height - y - 1
         ElseIf Geometry = ImageFlip.Vertical Then
@@ -584,7 +584,7 @@ Public Class ViewBox
         Dim y As Single = p.Y
         If Geometry = ImageFlip.Horizontal Then
             x = view_.Width - x - 1
-        ElseIf Geometry = ImageFlip.HorizontalAndVertical Then
+        ElseIf Geometry = ImageFlip.Rotate Then
             x = view_.Width - x - 1
             y = view_.Height - y - 1
         ElseIf Geometry = ImageFlip.Vertical Then
@@ -616,7 +616,7 @@ Public Class ViewBox
         If Geometry = ImageFlip.Horizontal Then
             x = r.Right
             y = r.Y
-        ElseIf Geometry = ImageFlip.HorizontalAndVertical Then
+        ElseIf Geometry = ImageFlip.Rotate Then
             x = r.Right
             y = r.Bottom
         ElseIf Geometry = ImageFlip.Vertical Then
@@ -643,7 +643,7 @@ Public Class ViewBox
         If Geometry = ImageFlip.Horizontal Then
             x = r.Right
             y = r.Y
-        ElseIf Geometry = ImageFlip.HorizontalAndVertical Then
+        ElseIf Geometry = ImageFlip.Rotate Then
             x = r.Right
             y = r.Bottom
         ElseIf Geometry = ImageFlip.Vertical Then
@@ -671,7 +671,7 @@ Public Class ViewBox
         Dim y As Integer = CInt(srcy + p.Y / zoomF)
         If Geometry = ImageFlip.Horizontal Then
             x = view_.Width - x - 1
-        ElseIf Geometry = ImageFlip.HorizontalAndVertical Then
+        ElseIf Geometry = ImageFlip.Rotate Then
             x = view_.Width - x - 1
             y = view_.Height - y - 1
         ElseIf Geometry = ImageFlip.Vertical Then
@@ -689,7 +689,7 @@ Public Class ViewBox
         Dim y As Single = CSng(srcy + p.Y / zoomF)
         If Geometry = ImageFlip.Horizontal Then
             x = view_.Width - x - 1
-        ElseIf Geometry = ImageFlip.HorizontalAndVertical Then
+        ElseIf Geometry = ImageFlip.Rotate Then
             x = view_.Width - x - 1
             y = view_.Height - y - 1
         ElseIf Geometry = ImageFlip.Vertical Then

@@ -740,7 +740,7 @@ Namespace WCSTransform
         ''' </summary>
         ''' <param name="sx">string with the sexagesimal expression</param>
         ''' <returns>double value with degrees</returns>
-        Private Function SexagesimalToDouble(ByVal sx As String) As Double
+        Friend Shared Function SexagesimalToDouble(ByVal sx As String) As Double
 
             Dim sx_ As String = sx
             Dim seperator As String() = New String(3) {}

@@ -1,0 +1,3 @@
+Public Class FormNotepad
+
+End Class
