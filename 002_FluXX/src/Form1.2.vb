@@ -98,6 +98,7 @@ Partial Public Class Form1
         serverCity = servers.Keys.First()
         solvers = New Dictionary(Of String, String)
         solvers.Add(AstrometryNet, "http://nova.astrometry.net/")
+        solvers.Add(AstrometryNetLocalServer, "http://ip:port/")
         solver = AstrometryNet
     End Sub
 

@@ -483,6 +483,7 @@ Public Class PhotometricRGB
                                 minMag_ = .ExtendedProperties.Item("MinMag")
                                 catRAJ2000_ = .ExtendedProperties.Item("RAJ2000")
                                 catDEJ2000_ = .ExtendedProperties.Item("DEJ2000")
+                                radius_ = .ExtendedProperties.Item("Radius")
                             Else
                                 valid_ = False
                             End If

@@ -33,6 +33,7 @@ Friend Module FormsHelper
 
     ''' <summary>The program's main window, shown and loaded.</summary>
     Function ShowMain() As FluXX.Form1
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
         Dim f As New FluXX.Form1
         f.Show()
         Application.DoEvents()

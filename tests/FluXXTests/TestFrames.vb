@@ -33,3 +33,38 @@ Friend Module TestFrames
         Return file
     End Function
 End Module
+
+''' <summary>Catalog stars (data/catalog.tsv, real Tycho-2 positions) projected into a frame.</summary>
+Friend Module Field
+    Friend Const CentreRa As Double = 132.825, CentreDec As Double = 11.8, Scale As Double = 20.0, Width As Integer = 400, Height As Integer = 300
+
+    ''' <summary>x, y (0-based pixels, north up, east left), gmag and rmag of each catalog star inside the frame.</summary>
+    Function Stars() As List(Of Double())
+        Dim res As New List(Of Double())
+        Dim r As Double = Math.PI / 180
+        For Each line In IO.File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "catalog.tsv")).Skip(1)
+            Dim f = line.Split(vbTab(0)).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray
+            Dim da As Double = (f(0) - CentreRa) * r, d As Double = f(1) * r, d0 As Double = CentreDec * r
+            Dim den As Double = Math.Sin(d) * Math.Sin(d0) + Math.Cos(d) * Math.Cos(d0) * Math.Cos(da)
+            Dim xi As Double = Math.Cos(d) * Math.Sin(da) / den / r * 3600 / Scale
+            Dim eta As Double = (Math.Sin(d) * Math.Cos(d0) - Math.Cos(d) * Math.Sin(d0) * Math.Cos(da)) / den / r * 3600 / Scale
+            Dim x As Double = Width / 2 - xi, y As Double = Height / 2 + eta
+            If x > 10 AndAlso x < Width - 10 AndAlso y > 10 AndAlso y < Height - 10 AndAlso f(5) = 3 Then res.Add({x, y, f(2), f(3)})
+        Next
+        Return res
+    End Function
+
+    ''' <summary>
+    ''' Writes the red, green and blue frames of the field: each star's flux follows its catalog
+    ''' colour (B, V, R from g and r) times the channel's response.
+    ''' </summary>
+    Function WriteRGB(prefix As String, responses As Double(), Optional header As Dictionary(Of String, Object) = Nothing) As String()
+        Dim s = Stars()
+        Dim mags As Func(Of Double(), Double)() = {
+            Function(st) st(3) - 0.1837 * (st(2) - st(3)) - 0.0971 + 21.61,
+            Function(st) st(2) - 0.5784 * (st(2) - st(3)) - 0.0038 + 21.12,
+            Function(st) st(2) + 0.313 * (st(2) - st(3)) + 0.2271 + 20.45}
+        Return Enumerable.Range(0, 3).Select(Function(c) WriteFrame(prefix & "_" & "RGB"(c) & ".fit", Width, Height,
+            s.Select(Function(st) New Double() {st(0), st(1), responses(c) * 10 ^ (-0.4 * (mags(c)(st) - 44))}), header)).ToArray
+    End Function
+End Module
