@@ -7,7 +7,8 @@ Friend Module TestFrames
 
     ''' <summary>Writes a 32-bit float frame with stars (x, y 0-based, total flux) and returns its path.</summary>
     Function WriteFrame(name As String, width As Integer, height As Integer, stars As IEnumerable(Of Double()),
-                        Optional header As Dictionary(Of String, Object) = Nothing, Optional sigma As Double = 1.5) As String
+                        Optional header As Dictionary(Of String, Object) = Nothing, Optional saturated As Boolean = False) As String
+        Const sigma As Double = 1.5
         Directory.CreateDirectory(TempDir)
         Dim file As String = Path.Combine(TempDir, name)
         Dim rnd As New Random(42)
@@ -15,6 +16,8 @@ Friend Module TestFrames
         For i As Integer = 0 To data.Length - 1
             data(i) = CSng(1000 + 10 * (rnd.NextDouble + rnd.NextDouble + rnd.NextDouble - 1.5))
         Next
+        ' One saturated pixel, as in real frames: every frame is normalised by the same maximum.
+        If saturated Then data(0) = 65535
         For Each s In stars
             Dim amp As Double = s(2) / (2 * Math.PI * sigma * sigma)
             For y As Integer = Math.Max(0, CInt(s(1)) - 8) To Math.Min(height - 1, CInt(s(1)) + 8)
@@ -65,6 +68,6 @@ Friend Module Field
             Function(st) st(2) - 0.5784 * (st(2) - st(3)) - 0.0038 + 21.12,
             Function(st) st(2) + 0.313 * (st(2) - st(3)) + 0.2271 + 20.45}
         Return Enumerable.Range(0, 3).Select(Function(c) WriteFrame(prefix & "_" & "RGB"(c) & ".fit", Width, Height,
-            s.Select(Function(st) New Double() {st(0), st(1), responses(c) * 10 ^ (-0.4 * (mags(c)(st) - 44))}), header)).ToArray
+            s.Select(Function(st) New Double() {st(0), st(1), responses(c) * 10 ^ (-0.4 * (mags(c)(st) - 44))}), header, True)).ToArray
     End Function
 End Module

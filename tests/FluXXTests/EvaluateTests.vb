@@ -1,0 +1,58 @@
+Imports System.Windows.Forms
+Imports FluXX
+
+<Collection("stand-in")>
+Public Class EvaluateTests
+
+    Friend Shared ReadOnly WorkingDirectory As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "FluXX")
+
+    ''' <summary>Drops a file on a file box, as a user does.</summary>
+    Friend Shared Sub Drop(box As TextBox, file As String)
+        Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, {file}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
+        GetType(Control).GetMethod("OnDragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, {e})
+    End Sub
+
+    ''' <summary>Loads the three frames of object name into the main window and runs Evaluate to its end.</summary>
+    Friend Shared Sub Evaluate(f As Form1, frames As String())
+        Drop(f.tb0, frames(0)) : Drop(f.tb1, frames(1)) : Drop(f.tb2, frames(2))
+        Assert.True(f.btnEvaluation.Enabled, f.rtb.Text)
+        f.tbR.Text = ""
+        f.btnEvaluation.PerformClick()
+        Assert.True(StandIn.WaitFor(Function() f.btn1.Enabled, 300), f.rtb.Text)
+        Assert.True(f.tbR.Text <> "", f.rtb.Text)
+    End Sub
+
+    ''' <summary>File > Astrometry Key, as a user sets it.</summary>
+    Friend Shared Sub SetKey(f As Form1, key As String)
+        WithDialog(Of Dialog1)(Sub() f.AstrometryKeyToolStripMenuItem.PerformClick(),
+                               Sub(d)
+                                   d.tbAPIkey.Text = key
+                                   d.DialogResult = DialogResult.OK
+                               End Sub)
+    End Sub
+
+    Friend Shared Function Header(name As String) As Dictionary(Of String, Object)
+        For Each old In Directory.GetFiles(WorkingDirectory, "*" & name.Replace(" ", "") & "*")
+            File.Delete(old)
+        Next
+        Return New Dictionary(Of String, Object) From {{"OBJECT", name}, {"OBJCTRA", "08 51 18.000"}, {"OBJCTDEC", "+11 48 00.00"}}
+    End Function
+
+    <Fact>
+    Public Sub EvaluateGivesTheFactorsAndABlueResponseChangesTheBlueFactor()
+        Using f = ShowMain()
+            f.ExtinctionToolStrip.Checked = False
+            SetKey(f, "test-key")
+            Evaluate(f, WriteRGB("even", {1, 1, 1}, Header("M67 even")))
+            Dim even = {f.tbR.Text, f.tbG.Text, f.tbB.Text}.Select(Function(t) Double.Parse(t, Globalization.CultureInfo.InvariantCulture)).ToArray
+            For Each factor In even
+                Assert.InRange(factor, 0.95, 1.0)
+            Next
+            Assert.Contains(f.tbB.Text, File.ReadAllText(Path.Combine(WorkingDirectory, "RGB.txt")))
+
+            Evaluate(f, WriteRGB("blue", {1, 1, 2}, Header("M67 blue")))
+            Assert.InRange(Double.Parse(f.tbB.Text, Globalization.CultureInfo.InvariantCulture), 0.45, 0.55)
+        End Using
+    End Sub
+
+End Class
