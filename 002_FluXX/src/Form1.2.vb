@@ -119,7 +119,9 @@ Partial Public Class Form1
                 Return
             End If
         Next
-        For channel As Integer = 0 To 2
+        ' Plate solve this file collects only the channel it names.
+        Dim channels As Integer() = If(TypeOf wfe.Parms Is collectControl, {CType(wfe.Parms, collectControl).channel}, {0, 1, 2})
+        For Each channel As Integer In channels
             Dim filename As String = fileNames(channel)
             ' An empty channel aborts the workflow, but the loop continues so every channel's
             ' count is still reported.

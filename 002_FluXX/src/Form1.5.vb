@@ -718,6 +718,7 @@ Partial Public Class Form1
                 Next
                 s = Join(row.ToArray, vbTab)
                 sw.WriteLine(s)
+                catalog.moveToNext()
             End While
         End Using
     End Sub

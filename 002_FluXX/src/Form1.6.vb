@@ -224,7 +224,7 @@ Partial Public Class Form1
         wf = New Workflow
         cbSolve.Checked = True
         ' Stars must be collected before the plate solve, so the order of these two items matters.
-        wf.append(New WorkItem("Collect Stars", AddressOf collectStars, True, New collectControl(i)), False)
+        wf.append(New WorkItem("Collect Stars", AddressOf collectStars, False, New collectControl(i)), False)
         wf.append(New WorkItem("Solve Plate", AddressOf solvePlate, True), False)
         wrt("Solve " & fileNames(i))
         wf.exec()

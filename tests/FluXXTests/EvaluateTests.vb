@@ -8,8 +8,7 @@ Public Class EvaluateTests
 
     ''' <summary>Drops a file on a file box, as a user does.</summary>
     Friend Shared Sub Drop(box As TextBox, file As String)
-        Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, {file}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
-        GetType(Control).GetMethod("OnDragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, {e})
+        Raise(box, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, {file}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
     End Sub
 
     ''' <summary>Loads the three frames of object name into the main window and runs Evaluate to its end.</summary>

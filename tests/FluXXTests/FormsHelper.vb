@@ -40,3 +40,29 @@ Friend Module FormsHelper
         Return f
     End Function
 End Module
+
+''' <summary>What a user does with the framework's own dialogs and controls.</summary>
+Friend Module UserActions
+    Private Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+
+    ''' <summary>The message of a message box.</summary>
+    Function MessageText(box As Form) As String
+        Return CStr(box.GetType.GetField("msgbox_text", Hidden).GetValue(box))
+    End Function
+
+    ''' <summary>Types a file name into an open file dialog and presses its Save/Open button.</summary>
+    Sub AcceptFile(dialog As FileDialog, file As String)
+        CType(GetType(FileDialog).GetField("fileNameComboBox", Hidden).GetValue(dialog), ComboBox).Text = file
+        CType(GetType(FileDialog).GetField("openSaveButton", Hidden).GetValue(dialog), Button).PerformClick()
+    End Sub
+
+    ''' <summary>Presses OK in an open folder dialog.</summary>
+    Sub AcceptFolder(dialog As FolderBrowserDialog)
+        CType(GetType(FolderBrowserDialog).GetField("okButton", Hidden).GetValue(dialog), Button).PerformClick()
+    End Sub
+
+    ''' <summary>Raises a control's event as the user's action does (OnDragDrop, OnLostFocus, OnMouseDown).</summary>
+    Sub Raise(c As Control, method As String, e As EventArgs)
+        GetType(Control).GetMethod(method, Hidden).Invoke(c, {e})
+    End Sub
+End Module

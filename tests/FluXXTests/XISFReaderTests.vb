@@ -8,7 +8,7 @@ Public Class XISFReaderTests
     Private Shared ReadOnly pixels As UShort() = Enumerable.Range(0, 12).Select(Function(i) CUShort(i * 5000)).ToArray
 
     ' A monolithic XISF file of the 4x3 UInt16 Gray frame, its data block attached as given.
-    Private Shared Function WriteXISF(name As String, block As Byte(), method As String, compression As String) As String
+    Friend Shared Function WriteXISF(name As String, block As Byte(), method As String, compression As String) As String
         Dim file As String = Path.Combine(Path.GetTempPath(), name & ".xisf")
         Const dataOffset As Integer = 4096
         Dim xml As String = "<?xml version=""1.0"" encoding=""UTF-8""?><xisf version=""1.0"">" &
@@ -29,7 +29,7 @@ Public Class XISFReaderTests
         Return file
     End Function
 
-    Private Shared Function Raw() As Byte()
+    Friend Shared Function Raw() As Byte()
         Dim b(pixels.Length * 2 - 1) As Byte
         Buffer.BlockCopy(pixels, 0, b, 0, b.Length)
         Return b
