@@ -39,6 +39,7 @@ Public Class EvaluateTests
 
     <Fact>
     Public Sub EvaluateGivesTheFactorsAndABlueResponseChangesTheBlueFactor()
+        Dim blue = WriteRGB("blue", {1, 1, 2}, Header("M67 blue"))
         Using f = ShowMain()
             f.ExtinctionToolStrip.Checked = False
             SetKey(f, "test-key")
@@ -49,7 +50,19 @@ Public Class EvaluateTests
             Next
             Assert.Contains(f.tbB.Text, File.ReadAllText(Path.Combine(WorkingDirectory, "RGB.txt")))
 
-            Evaluate(f, WriteRGB("blue", {1, 1, 2}, Header("M67 blue")))
+            Evaluate(f, blue)
+            Assert.InRange(Double.Parse(f.tbB.Text, Globalization.CultureInfo.InvariantCulture), 0.45, 0.55)
+            Assert.DoesNotContain("Catalog radius".PadRight(20) & "0 arcmin", f.rtb.Text)
+        End Using
+        ' A later session offers the saved WCS and re-uses the saved catalog.
+        Using f = ShowMain()
+            f.ExtinctionToolStrip.Checked = False
+            WithDialog(Of Form)(Sub() Evaluate(f, blue), Sub(m)
+                                                             Assert.Contains("WCS available", MessageText(m))
+                                                             Answer(m, "Yes")
+                                                         End Sub)
+            Assert.DoesNotContain("Astrometry status", f.rtb.Text)
+            Assert.DoesNotContain("Catalog download", f.rtb.Text)
             Assert.InRange(Double.Parse(f.tbB.Text, Globalization.CultureInfo.InvariantCulture), 0.45, 0.55)
         End Using
     End Sub

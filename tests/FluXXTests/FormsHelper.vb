@@ -66,3 +66,11 @@ Friend Module UserActions
         GetType(Control).GetMethod(method, Hidden).Invoke(c, {e})
     End Sub
 End Module
+
+Friend Module MessageBoxes
+    ''' <summary>Presses the button with this text in an open message box.</summary>
+    Sub Answer(box As Form, button As String)
+        CType(box.GetType.GetField("buttons", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box), Button()).
+            First(Function(b) b IsNot Nothing AndAlso b.Text.Replace("&", "") = button).PerformClick()
+    End Sub
+End Module

@@ -70,3 +70,15 @@ public class ImageDataTests
 		back.Dispose();
 	}
 }
+
+public class RegressionTests
+{
+	[Fact]
+	public void LinearRegressionRecoversInterceptAndSlope()
+	{
+		double b = 0, c = 0;
+		Regression.Regression.LinearRegression(new double[] { 0.5, 1, 2, 4 }, new double[] { 1.25, 1.5, 2, 3 }, ref b, ref c);
+		Assert.Equal(1.0, b, 9);
+		Assert.Equal(0.5, c, 9);
+	}
+}
