@@ -294,6 +294,7 @@ Module AstroServices
         End Try
         Dim wcs As String = Path.Combine(dir, "stars.wcs")
         If File.Exists(wcs) Then job.Wcs = latin.GetString(File.ReadAllBytes(wcs))
+        Directory.Delete(dir, True)
         job.Status = If(job.Wcs Is Nothing, "failure", "success")
     End Sub
 
