@@ -86,9 +86,9 @@ Public Class JobsTests
     <Fact>
     Public Sub TheAstrometryKeyIsKeptInTheSettings()
         Using f = ShowMain()
-            SetKey(f, "")
             SetKey(f, "kept-key")
         End Using
+        Assert.Equal("kept-key", GetSetting(Form1.applId, "Settings", "APIkey"))
         Using f = ShowMain()
             Assert.DoesNotContain("The APIkey must be set", f.rtb.Text)
         End Using
