@@ -12,8 +12,12 @@ Public Class EvaluateTests
     End Sub
 
     ''' <summary>Loads the three frames of object name into the main window and runs Evaluate to its end.</summary>
-    Friend Shared Sub Evaluate(f As Form1, frames As String())
+    Friend Shared Sub Load(f As Form1, frames As String())
         Drop(f.tb0, frames(0)) : Drop(f.tb1, frames(1)) : Drop(f.tb2, frames(2))
+    End Sub
+
+    Friend Shared Sub Evaluate(f As Form1, frames As String())
+        Load(f, frames)
         Assert.True(f.btnEvaluation.Enabled, f.rtb.Text)
         f.tbR.Text = ""
         f.btnEvaluation.PerformClick()
