@@ -90,8 +90,8 @@ Partial Public Class Form1
         Dim maxlen2 As Integer = 0
         ' First pass: find the widest value in each column, so the second pass can right-align
         ' both columns. Lines that do not split into exactly two fields on single spaces are
-        ' skipped in both passes, including the empty piece after a final CrLf.
-        For Each strLine As String In Split(strStarStrings, vbCrLf)
+        ' skipped in both passes, including the empty piece after a final line end.
+        For Each strLine As String In Split(strStarStrings, Environment.NewLine)
             Dim strValues() As String = Split(strLine, " ")
             If strValues.Length = 2 Then
                 If strValues(0).Length > maxlen1 Then maxlen1 = strValues(0).Length
@@ -101,7 +101,7 @@ Partial Public Class Form1
         ' One extra character so the second column always has at least one space before it.
         maxlen2 += 1
 
-        For Each strLine As String In Split(strStarStrings, vbCrLf)
+        For Each strLine As String In Split(strStarStrings, Environment.NewLine)
             Dim strValues() As String = Split(strLine, " ")
             If strValues.Length = 2 Then
                 strResult.AppendLine(strValues(0).PadLeft(maxlen1) + strValues(1).PadLeft(maxlen2))

@@ -402,8 +402,8 @@ Public Class FormImage
 			starInfoForm = New FormStarInfo
 		End If
 
-		starInfoForm.setTable(tab)
 		starInfoForm.Show()
+		starInfoForm.setTable(tab)
 		vbx.Refresh()
 
 		'update clickTime to avoid catalog seraching on new point

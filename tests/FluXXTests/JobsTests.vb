@@ -196,9 +196,17 @@ Public Class JobsTests
             Assert.Single(open.OfType(Of FormImage))
             Dim notes = open.OfType(Of FormNotepad).Select(Function(n) n.tbText.Text).ToList
             Assert.Contains(notes, Function(t) t.Contains("CRVAL1"))
-            Assert.Contains(notes, Function(t) t.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Length > 20)
+            Assert.Contains(notes, Function(t) Text.RegularExpressions.Regex.IsMatch(t, "^ *\d+\.\d{6} +\d+\.\d{6}\r?$", Text.RegularExpressions.RegexOptions.Multiline))
             Assert.True(open.OfType(Of FormCatalogView).Single.dgv.Rows.Count > 20)
             Assert.True(open.OfType(Of FormDetectedStars).Single.dgv.Rows.Count > 20)
+            Dim image = open.OfType(Of FormImage).Single
+            Dim star = CType(GetType(FormImage).GetField("channelExtractedStars", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(image), SExtractor.SExtractor.StarExtractor.star())(0)
+            image.cbStarInfo.Checked = True
+            Dim p = image.vbx.GetViewPoint(New Drawing.Point(CInt(star.X_IMAGE), CInt(star.Y_IMAGE)))
+            Raise(image.vbx.Controls(0), "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0))
+            Dim info = Application.OpenForms.OfType(Of FormStarInfo).Single.dgv
+            Assert.Contains(info.Rows.Cast(Of DataGridViewRow), Function(r) CStr(r.Cells(0).FormattedValue) = "X" AndAlso Math.Abs(Val(r.Cells(1).FormattedValue) - star.X_IMAGE) < 1)
+            open = Application.OpenForms.Cast(Of Form).ToList
             For Each view In open.Where(Function(o) o IsNot f)
                 view.Close()
             Next
