@@ -43,7 +43,7 @@ End Module
 
 ''' <summary>What a user does with the framework's own dialogs and controls.</summary>
 Friend Module UserActions
-    Private Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+    Friend Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
 
     ''' <summary>The message of a message box.</summary>
     Function MessageText(box As Form) As String
@@ -70,7 +70,7 @@ End Module
 Friend Module MessageBoxes
     ''' <summary>Presses the button with this text in an open message box.</summary>
     Sub Answer(box As Form, button As String)
-        CType(box.GetType.GetField("buttons", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box), Button()).
+        CType(box.GetType.GetField("buttons", Hidden).GetValue(box), Button()).
             First(Function(b) b IsNot Nothing AndAlso b.Text.Replace("&", "") = button).PerformClick()
     End Sub
 End Module

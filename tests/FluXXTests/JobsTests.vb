@@ -200,7 +200,7 @@ Public Class JobsTests
             Assert.True(open.OfType(Of FormCatalogView).Single.dgv.Rows.Count > 20)
             Assert.True(open.OfType(Of FormDetectedStars).Single.dgv.Rows.Count > 20)
             Dim image = open.OfType(Of FormImage).Single
-            Dim star = CType(GetType(FormImage).GetField("channelExtractedStars", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(image), SExtractor.SExtractor.StarExtractor.star())(0)
+            Dim star = CType(GetType(FormImage).GetField("channelExtractedStars", Hidden).GetValue(image), SExtractor.SExtractor.StarExtractor.star())(0)
             image.cbStarInfo.Checked = True
             Dim p = image.vbx.GetViewPoint(New Drawing.Point(CInt(star.X_IMAGE), CInt(star.Y_IMAGE)))
             Raise(image.vbx.Controls(0), "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0))
