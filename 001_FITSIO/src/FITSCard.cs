@@ -120,7 +120,7 @@ namespace FITSIO
         {
             this.key = key;
 
-            if ("BITPIX NAXIS NAXIS1 NAXIS2 NAXIS3".Contains(key))
+            if ("BITPIX NAXIS NAXIS1 NAXIS2 NAXIS3".Split(' ').Contains(key))
             {
                 this.value = toInteger(value);
             }
@@ -184,7 +184,7 @@ namespace FITSIO
                     int eo = eoString(sval);
                     if (eo > 1)
                     {
-                        value = sval.Substring(1, eo - 1);
+                        value = sval.Substring(1, eo - 1).Replace("''", "'").TrimEnd();
                         if (eo < 79)
                         {
                             sval = sval.Substring(eo + 1).Trim();
@@ -203,7 +203,9 @@ namespace FITSIO
                 }
                 else
                 {
-                    string val = sval.Substring(0, 20).Trim();
+                    int ixSlash = sval.IndexOf("/");
+                    if (ixSlash < 0 || ixSlash > 20) ixSlash = 20;
+                    string val = sval.Substring(0, ixSlash).Trim();
                     if (val == "T" || val == "F")
                     {
                         value = val == "T";
@@ -211,8 +213,10 @@ namespace FITSIO
                     else if (val.Contains("."))
                     {
                         double dVal;
-                        double.TryParse(val, out dVal);
-                        value = dVal;
+                        if (double.TryParse(val.Replace('D', 'E'), NumberStyles.Float, CultureInfo.InvariantCulture, out dVal))
+                            value = dVal;
+                        else
+                            value = val;
                     }
                     else
                     {
@@ -226,7 +230,7 @@ namespace FITSIO
                             value = val;
                         }
                     }
-                    sval = sval.Substring(20);
+                    sval = sval.Substring(ixSlash);
                 }
                 if (!String.IsNullOrEmpty(sval))
                 {
@@ -345,11 +349,11 @@ namespace FITSIO
                         string ss = ((double)value).ToString(CultureInfo.CreateSpecificCulture("en-US"));
                         if (ss.Length > 8)
                         {
-                            ss = ((double)value).ToString(CultureInfo.CreateSpecificCulture("en-US"));
+                            ss = ((double)value).ToString("R", CultureInfo.CreateSpecificCulture("en-US"));
                         }
-                        else if (!ss.Contains("."))
+                        if (!ss.Contains("."))
                         {
-                            ss += ".0";
+                            ss = ss.Contains("E") ? ss.Replace("E", ".0E") : ss + ".0";
                         }
                         strVal = ss.PadLeft(20);
                     }

@@ -185,7 +185,7 @@ namespace FITSIO
             else if (File.Exists(strFilenameOrHeader))
             {
                 this.canClose = true;
-                this.stream = new FileStream(strFilenameOrHeader, FileMode.Open, FileAccess.ReadWrite);
+                this.stream = new FileStream(strFilenameOrHeader, FileMode.Open, FileAccess.Read);
                 this.rdr = new FITSReader(stream);
             }
             else
@@ -676,6 +676,7 @@ namespace FITSIO
         public void read(Stream stream)
         {
             this.stream = stream;
+            this.startOfHDU = stream.Position;
             rdr = new FITSReader(stream);
             hdu = readHDU(rdr);
             if (!valid)
@@ -692,7 +693,8 @@ namespace FITSIO
         public void read(FITSReader rdr)
         {
             this.stream = rdr.BaseStream;
-            rdr = new FITSReader(stream);
+            this.startOfHDU = stream.Position;
+            this.rdr = rdr;
             hdu = readHDU(rdr);
             if (!valid)
             {

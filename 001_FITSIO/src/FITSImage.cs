@@ -498,14 +498,15 @@ namespace FITSIO {
         
 		private float[] scaleNormalized(int lineIndex)
 		{
-			float[] line = cache[lineIndex];
+			float[] line = (float[])cache[lineIndex].Clone();
             float fdatamax = (float)datamax;
+            float fdatamin = (float)datamin;
             float fbzero = (float)bzero;
             float fbscale = (float)(1.0 / bscale);
 		    if (bzero != 0.0 || bscale != 1.0)
 		    {
 			for (int k=0; k < naxis1; k++)
-				    line[k] = (line[k] * fdatamax - fbzero) * fbscale;
+				    line[k] = (line[k] * fdatamax + fdatamin - fbzero) * fbscale;
 		    }
             
 			return line;
@@ -623,6 +624,7 @@ namespace FITSIO {
             else
                 norm = 1.0f / (dmax - dmin);
 
+            datamax = 1.0; datamin = 0.0;   // the scale and offset that scaleNormalized undoes
             if (dmax > 1.0f && dmin < dmax)
             {
                 for (int row = 0; row < cache.Length; row++)
@@ -632,6 +634,7 @@ namespace FITSIO {
                         line[col] = (line[col] - dmin) * norm;
                 }
                 normalized = true;
+                datamax = 1.0 / norm; datamin = dmin;
             }
         }
 
@@ -656,6 +659,7 @@ namespace FITSIO {
             {
                 if (((Array) imagearray).GetLength(0) == NAXIS1 * NAXIS2)
                 {
+                    float[][] previous = cache;
                     cache = new float[naxis2][];
                     string arraytype = imgtype.Name;
                     switch (arraytype)
@@ -703,7 +707,7 @@ namespace FITSIO {
                                 cache[j] = dline;
                             }
                             break;
-                        default: return;
+                        default: cache = previous; throw new Exception("ImageArray type " + arraytype + " not supported");
                     }
                 }
             }
@@ -794,7 +798,7 @@ namespace FITSIO {
                     }
             try
             {
-                var fs = new FileStream(filename, FileMode.Create);
+                var fs = new FileStream(filename, overwrite ? FileMode.Create : FileMode.CreateNew);
                 var wtr = new FITSWriter(fs);
 
                 // Output primary header
@@ -844,7 +848,7 @@ namespace FITSIO {
                     }
             try
             {
-                var fs = new FileStream(filename, FileMode.Create);
+                var fs = new FileStream(filename, overwrite ? FileMode.Create : FileMode.CreateNew);
                 Save(fs);
                 fs.Close();
                 fs.Dispose();

@@ -74,7 +74,7 @@ namespace FITSIO
         public float[] readDouble(int words)
         {
             byte[] readBuffer = new byte[words * 8];    // 8 bytes in 64bits
-            if (stream.Read(readBuffer, 0, readBuffer.Length) < readBuffer.Length)
+            if (readFully(readBuffer) < readBuffer.Length)
             { throw new Exception(Strings.read_error); }
             FITShelper.SwapEndian(readBuffer, 8); // Swap 64-bit words
 
@@ -100,7 +100,7 @@ namespace FITSIO
         public float[] readFloat(int words)
         {
             byte[] readBuffer = new byte[words * 4];
-            if (stream.Read(readBuffer, 0, readBuffer.Length) < readBuffer.Length)
+            if (readFully(readBuffer) < readBuffer.Length)
             { throw new Exception(Strings.read_error); }
 
             FITShelper.SwapEndian(readBuffer, 4);   // Swap 32-bit words
@@ -119,7 +119,7 @@ namespace FITSIO
         public int[] readInteger(int words)
         {
             byte[] readBuffer = new byte[words * 4];
-            if (stream.Read(readBuffer, 0, readBuffer.Length) < readBuffer.Length) { throw new Exception(Strings.read_error); }
+            if (readFully(readBuffer) < readBuffer.Length) { throw new Exception(Strings.read_error); }
 
             FITShelper.SwapEndian(readBuffer, 4);   // Swap 32-bit words
 
@@ -137,7 +137,7 @@ namespace FITSIO
         public short[] readShort(int words)
         {
             byte[] readBuffer = new byte[words * 2];
-            if (stream.Read(readBuffer, 0, readBuffer.Length) < readBuffer.Length) { throw new Exception(Strings.read_error); }
+            if (readFully(readBuffer) < readBuffer.Length) { throw new Exception(Strings.read_error); }
 
             FITShelper.SwapEndian(readBuffer, 2);   // Swap 16-bit words
 
@@ -150,7 +150,7 @@ namespace FITSIO
         public ushort[] readUInt16(int words)
         {
             byte[] readBuffer = new byte[words * 2];
-            if (stream.Read(readBuffer, 0, readBuffer.Length) < readBuffer.Length) { throw new Exception(Strings.read_error); }
+            if (readFully(readBuffer) < readBuffer.Length) { throw new Exception(Strings.read_error); }
 
             FITShelper.SwapEndian(readBuffer, 2);   // Swap 16-bit words
 
@@ -168,11 +168,23 @@ namespace FITSIO
         public string readCard()
         {
             byte[] readBuffer = new byte[80];
-            if (stream.Read(readBuffer, 0, readBuffer.Length) < readBuffer.Length)
+            if (readFully(readBuffer) < readBuffer.Length)
             {
                 throw new Exception(Strings.read_error);
             }
             return Encoding.ASCII.GetString(readBuffer);
+        }
+
+        /// <summary>
+        /// Reads until the buffer is full or the stream ends; a stream may return fewer bytes per call
+        /// </summary>
+        /// <returns>Number of bytes read</returns>
+        private int readFully(byte[] buffer)
+        {
+            int total = 0, count;
+            while (total < buffer.Length && (count = stream.Read(buffer, total, buffer.Length - total)) > 0)
+                total += count;
+            return total;
         }
 
         #endregion

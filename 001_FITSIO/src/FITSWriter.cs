@@ -48,7 +48,7 @@ namespace FITSIO
         /// <param name="filename">File name to open</param>
         public FITSWriter(string filename)
         {
-            stream = new FileStream(filename, FileMode.OpenOrCreate, FileAccess.Write);
+            stream = new FileStream(filename, FileMode.Create, FileAccess.Write);
         }
 
         #endregion

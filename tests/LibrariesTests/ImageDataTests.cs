@@ -69,6 +69,103 @@ public class ImageDataTests
 		Assert.Equal(1f, back.getArrayOfSingle()[2, 1], 5);
 		back.Dispose();
 	}
+
+	[Fact]
+	public void FitsCardsKeepCommentsQuotesAndRealsUnderAnyCulture()
+	{
+		var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+		System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+		try
+		{
+			var exposure = new FITSCard("EXPTIME = 30.5 / exposure".PadRight(80));
+			Assert.Equal(30.5, exposure.Value);
+			Assert.Equal("exposure", exposure.Comment);
+			Assert.Equal(1500.0, new FITSCard("GAIN    =              1.5D+03".PadRight(80)).Value);
+			Assert.Equal("O'Hara", new FITSCard("OBSERVER= 'O''Hara  '".PadRight(80)).Value);
+			foreach (double d in new[] { 1e-5, 123456789.0 })
+				Assert.Equal(d, new FITSCard(new FITSCard("SCALE", d, null).ToString()).Value);
+		}
+		finally
+		{
+			System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+		}
+	}
+
+	[Fact]
+	public void A16BitImageSavesBackItsOwnValuesAndKeepsAFileItMayNotOverwrite()
+	{
+		string src = Path.Combine(Path.GetTempPath(), "fitsio_short.fit"), dst = Path.Combine(Path.GetTempPath(), "fitsio_short_out.fit");
+		File.WriteAllBytes(src, new byte[4 * 2880]);   // an older, longer file under the same name
+		var hdr = new FITSHeader();
+		hdr.Add("SIMPLE", true, null); hdr.Add("BITPIX", 16, null); hdr.Add("NAXIS", 2, null);
+		hdr.Add("NAXIS1", 3, null); hdr.Add("NAXIS2", 2, null); hdr.Add("BZERO", 1000.0, null); hdr.Add("END", null, "");
+		using (var w = new FITSWriter(src)) { hdr.write(w); w.writeShort(new short[] { -2000, -1000, 0, 2000, 5000, 9000 }); w.writeFill(); }
+		Assert.Equal(2 * 2880, new FileInfo(src).Length);
+		var img = new FITSImage(src, true);   // no DATAMAX; the values are normalised from -1000 up
+		float[] pixels = img.getVectorOfSingle();
+		img.Save(dst, true);
+		img.Save(dst, true);
+		float[] back = new FITSImage(dst, true).getVectorOfSingle();
+		for (int i = 0; i < pixels.Length; i++) Assert.Equal(pixels[i], back[i], 4);
+		Assert.ThrowsAny<Exception>(() => img.Save(dst, false));
+		Assert.ThrowsAny<Exception>(() => img.SaveDirect(dst, pixels, false));
+		Assert.ThrowsAny<Exception>(() => img.PutArray(new short[6]));
+		Assert.Equal(pixels, img.getVectorOfSingle());
+	}
+
+	class TrickleStream : MemoryStream
+	{
+		public TrickleStream(byte[] bytes) : base(bytes) { }
+		public override int Read(byte[] buffer, int offset, int count) { return base.Read(buffer, offset, Math.Min(count, 7)); }
+	}
+
+	[Fact]
+	public void AHeaderReadMidStreamSeeksFromItsOwnStartAndShortReadsAreCompleted()
+	{
+		string file = Path.Combine(Path.GetTempPath(), "fitsio_stream.fit");
+		new FITSImage(BitpixNums.BITPIX_FLOAT, 3, 2).SaveDirect(file, new float[] { 1, 2, 3, 4, 5, 6 }, true);
+		byte[] fits = File.ReadAllBytes(file), framed = new byte[2880 + fits.Length];
+		fits.CopyTo(framed, 2880);
+		var viaReader = new FITSHeader();
+		viaReader.read(new FITSReader(new TrickleStream(framed) { Position = 2880 }));
+		Assert.Equal(2 * 2880, viaReader.Seek(FITSStreamSeek.ToData));
+		var viaStream = new FITSHeader();
+		viaStream.read(new TrickleStream(framed) { Position = 2880 });
+		Assert.Equal(2880, viaStream.Seek(FITSStreamSeek.ToHeader));
+		Assert.Equal(1f, new FITSImage(new TrickleStream(fits), true).getVectorOfSingle()[5], 5);
+	}
+}
+
+public class StatisticsTests
+{
+	[Fact]
+	public void ImageStatisticsLocateThePixelsOfAnOblongFrameAndLeaveThemUnscaled()
+	{
+		var pixels = new float[10, 8];   // [x, y]
+		for (int x = 0; x < 10; x++) for (int y = 0; y < 8; y++) pixels[x, y] = 100 + (x * 8 + y) * 7 % 13;
+		pixels[7, 2] = 900;
+		pixels[2, 5] = -20;
+		var stats = new Statistics.ImageStatistics(pixels, 0, 1.0);
+		Assert.Equal(new Point(7, 2), stats.MaxPos);
+		Assert.Equal(new Point(2, 5), stats.MinPos);
+		Assert.Equal(900, stats.White);
+		Assert.Equal(stats.StdDev, stats.Sigma, 6);
+		var copy = stats.Copy();
+		copy.getBackGround();
+		stats.getHistogram();
+		stats.getBackGround();
+		Assert.Equal(copy.AvgBrightness, stats.AvgBrightness, 9);
+		Assert.Equal(1, stats.Histogram[0]);
+	}
+
+	[Fact]
+	public void IdlWhereAndShiftActOnEveryNonzeroElementAndBothAxes()
+	{
+		Assert.Equal(new[] { 1, 3 }, (int[])Statistics.IDL.WHERE(new[] { 0, 5, 0, 2 }));
+		var a = new double[3, 3];
+		a[0, 0] = 1;
+		Assert.Equal(1, Statistics.IDL.Shift(a, 1, 2)[1, 2]);
+	}
 }
 
 public class RegressionTests
