@@ -428,13 +428,13 @@ namespace Statistics
                         Ashifted[i, j] = colShifted[i];
                 }
             }
-            else if (y != 0)
+            if (y != 0)
             {
                 double[] Row = fltarr(A.GetLength(1));
                 for (int i = 0; i <= A.GetLength(0) - 1; i++)
                 {
                     for (int j = 0; j <= A.GetLength(1) - 1; j++)
-                        Row[j] = A[i, j];
+                        Row[j] = Ashifted[i, j];
                     double[] rowShifted = Shift(Row, y);
                     for (int j = 0; j <= rowShifted.Length - 1; j++)
                         Ashifted[i, j] = rowShifted[j];
@@ -896,7 +896,7 @@ namespace Statistics
                 {
                     for (int r = a.Rank - 1; r >= 0; r += -1)
                         cubeposition[r] = ix / cum_length[r] % a.GetLength(r);
-                    if ((int)a.GetValue(cubeposition) == 0)
+                    if ((int)a.GetValue(cubeposition) != 0)
                         myWhere.Add(ix);
                 }
             }
@@ -906,7 +906,7 @@ namespace Statistics
                 {
                     for (int r = a.Rank - 1; r >= 0; r += -1)
                         cubeposition[r] = ix / cum_length[r] % a.GetLength(r);
-                    if ((double)a.GetValue(cubeposition) == (double)0)
+                    if ((double)a.GetValue(cubeposition) != (double)0)
                         myWhere.Add(ix);
                 }
             }

@@ -80,8 +80,8 @@ namespace Statistics
 						Buffer.BlockCopy(ImageArray, 0, linearPixarray, 0, n_ * sizeof(float));
 
 						int idx = 0;
-						for (int i = 0; i < w; i++) {
-								for (int j = 0; j < h; j++) {
+						for (int j = 0; j < h; j++) {
+								for (int i = 0; i < w; i++) {
 										float pixValue = linearPixarray[idx++];
 
 										totalflux_ += pixValue;
@@ -132,7 +132,7 @@ namespace Statistics
 
 						variance_ = diffsqrd / (n_ - 1);
 						stddev_ = Math.Sqrt(variance_);
-						sigma_ = Math.Sqrt(diffsqrd - curmedavg * curmedavg / n_) / (n_ - 1);
+						sigma_ = Math.Sqrt((diffsqrd - curmedavg * curmedavg / n_) / (n_ - 1));
 
 						if (median_ <= mean_) {
 								imgbgmean_ = 3 * median_ - 2 * mean_;
@@ -143,7 +143,7 @@ namespace Statistics
 						// pick points in the pixel value list on which to base the adjhistogram curve
 						// in calcadjhist
 						blackpoint_ = linearPixarray [(int)(n_ * BlackpointLevel_)];
-						whitepoint_ = linearPixarray [(int)(n_ * WhitePointLevel_)];
+						whitepoint_ = linearPixarray [Math.Min((int)(n_ * WhitePointLevel_), n_ - 1)];
 						if (blackpoint_ == whitepoint_) {
 							whitepoint_ = linearPixarray [n_ - 1];
 						}
@@ -234,7 +234,7 @@ namespace Statistics
 
 						variance_ = diffsqrd / (n_ - 1);
 						stddev_ = Math.Sqrt(variance_);
-						sigma_ = Math.Sqrt(diffsqrd - curmedavg * curmedavg / n_) / (n_ - 1);
+						sigma_ = Math.Sqrt((diffsqrd - curmedavg * curmedavg / n_) / (n_ - 1));
 
 						if (median_ <= mean_) {
 								imgbgmean_ = 3 * median_ - 2 * mean_;
@@ -245,7 +245,7 @@ namespace Statistics
 						// pick points in the pixel value list on which to base the adjhistogram curve
 						// in calcadjhist
 						blackpoint_ = linearPixarray [(int)(n_ * BlackpointLevel_)];
-						whitepoint_ = linearPixarray [(int)(n_ * WhitePointLevel_)];
+						whitepoint_ = linearPixarray [Math.Min((int)(n_ * WhitePointLevel_), n_ - 1)];
 						if (blackpoint_ == whitepoint_) {
 							whitepoint_ = linearPixarray [n_ - 1];
 						}
@@ -331,16 +331,17 @@ namespace Statistics
 				{
 						histogram_ = new int[4096];
 						float steps = histogram_.Length - 1;
-						float max = linearPixarray.Max();
+						float[] pixels = (float[])linearPixarray.Clone();   // the statistics and their copies share linearPixarray
+						float max = pixels.Max();
 						if (max > 1.0f) {
 								max = 1.0f / max;
-								for (int i = 0; i < linearPixarray.Length; i++) {
-										linearPixarray [i] *= max;
+								for (int i = 0; i < pixels.Length; i++) {
+										pixels [i] *= max;
 								}
 						}
 
-						foreach (float pixval in linearPixarray) {
-								histogram_ [(int)(pixval * steps)]++;
+						foreach (float pixval in pixels) {
+								histogram_ [(int)(Math.Max(pixval, 0) * steps)]++;
 						}
 				}
 
@@ -531,7 +532,7 @@ namespace Statistics
 										int lp = (int)Math.Round((midpt - 0.25));
 										int rp = (int)Math.Round((midpt + 0.25));
 
-										while (ledge > redge && redge < (n - 1) && (sky [lp] - sky [ledge] < cut || sky [redge] - sky [rp] < cut)) {
+										while (ledge > 0 && redge < (n - 1) && (sky [lp] - sky [ledge] < cut || sky [redge] - sky [rp] < cut)) {
 												ledge--;
 												redge++;
 										}
