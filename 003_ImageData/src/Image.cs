@@ -187,7 +187,8 @@ namespace ImageData
 			iscolor = (b.PixelFormat == PixelFormat.Format24bppRgb | b.PixelFormat == PixelFormat.Format32bppArgb | b.PixelFormat == PixelFormat.Format32bppRgb);
 			if (b.PixelFormat == PixelFormat.Format32bppArgb)
 			{
-				bitmap = b;
+				bitmap = new Bitmap(b);   // a copy that does not need the stream, which the caller closes
+				b.Dispose();
 				this.pixelformat = bitmap.PixelFormat;
 			}
 			else if (b.PixelFormat == PixelFormat.Format8bppIndexed)
@@ -195,7 +196,7 @@ namespace ImageData
 				bitpix = 8;
 				black_ = 0;
 				white_ = 255;
-				BitmapData srcdata = b.LockBits(new Rectangle(0, 0, width_, height_), ImageLockMode.WriteOnly, b.PixelFormat);
+				BitmapData srcdata = b.LockBits(new Rectangle(0, 0, width_, height_), ImageLockMode.ReadOnly, b.PixelFormat);
 				bitmap = new Bitmap(width_, height_, PixelFormat.Format32bppArgb);
 				BitmapData destdata = bitmap.LockBits(new Rectangle(0, 0, width_, height_), ImageLockMode.ReadWrite, bitmap.PixelFormat);
 				int offsetdest = destdata.Stride - (width_ * 4);
@@ -499,8 +500,8 @@ namespace ImageData
 			Point peakloc = new Point();
 			double maxval = 0.0;
 
-			for (int r = searchFrame.Y; r <= searchFrame.Bottom; r++)
-				for (int c = searchFrame.X; c <= searchFrame.Right; c++)
+			for (int r = searchFrame.Y; r < searchFrame.Bottom; r++)
+				for (int c = searchFrame.X; c < searchFrame.Right; c++)
 				{
 					double flux = getFlux(pixmat, background, c + 0.5, r + 0.5, aperture); //Pixel centers
 					if (flux > maxval)
@@ -533,8 +534,8 @@ namespace ImageData
 			Point peakloc = new Point();
 			double maxval = 0;
 
-			for (int r = searchFrame.Y; r <= searchFrame.Bottom; r++)
-				for (int c = searchFrame.X; c <= searchFrame.Right; c++)
+			for (int r = searchFrame.Y; r < searchFrame.Bottom; r++)
+				for (int c = searchFrame.X; c < searchFrame.Right; c++)
 				{
 					double value = pixmat[c, r] - background;
 					if (value > maxval)
@@ -617,6 +618,8 @@ namespace ImageData
 					if (value < 0) { value = 0; }
 					sum += (double)value;
 				}
+			if (sum == 0)
+				return null;
 
 			for (int col = 0; col <= w - 1; col++)
 				for (int row = 0; row <= h - 1; row++)
@@ -1112,17 +1115,19 @@ namespace ImageData
 			int h = mat.GetLength(1);
 
 			int foff = (kernel.GetLength(0) - 1) / 2;
+			double[,] source = (double[,])mat.Clone();
 
 
-			for (int y = foff; y < h - foff - 1; y++)
+			for (int y = foff; y < h - foff; y++)
 			{
-				for (int x = foff; x < w - foff - 1; x++)
+				for (int x = foff; x < w - foff; x++)
 				{
+					mat[x, y] = 0;
 					for (int h0 = -foff; h0 < (foff + 1); h0++)
 					{
 						for (int w0 = -foff; w0 < (foff + 1); w0++)
 						{
-							mat[x + w0, y + h0] += kernel[w0 + foff, h0 + foff] * mat[x + w0, y + h0];
+							mat[x, y] += kernel[w0 + foff, h0 + foff] * source[x + w0, y + h0];
 						}
 					}
 				}

@@ -312,7 +312,7 @@ namespace ImageData
 			this.stf=stf;
 			try {
 				FillViewMap(scaledpixmap,stf);
-				if (invert){
+				if (invert && image.PixelFormat != PixelFormat.Format32bppArgb){		//colorToColor inverts color maps itself
 					invertViewmap();
 				}
 				ImageFlip flip = Flip_;
@@ -437,7 +437,7 @@ namespace ImageData
 		{
 			byte[] LookUpTable=getLookUpTable(8192,stf);			//13bit precision
 			System.Drawing.Imaging.BitmapData BMPData=viewmap.LockBits(new Rectangle(0,0,Width, Height),
-	                                                                   System.Drawing.Imaging.ImageLockMode.ReadOnly,
+	                                                                   System.Drawing.Imaging.ImageLockMode.WriteOnly,
 	                                                                   viewmap.PixelFormat);
 			byte[] map=new byte[BMPData.Stride*Height];				//pixel array will need padding
 			int pos=0;
@@ -548,7 +548,7 @@ namespace ImageData
 		void invertViewmap()
 		{
             System.Drawing.Imaging.BitmapData BMPData=viewmap.LockBits(new Rectangle(0, 0, Width, Height),
-	                                                                   System.Drawing.Imaging.ImageLockMode.ReadOnly,
+	                                                                   System.Drawing.Imaging.ImageLockMode.ReadWrite,
 	                                                                   viewmap.PixelFormat);
 			byte[] map=new byte[BMPData.Stride*Height];
 			Marshal.Copy(BMPData.Scan0,map,0, map.Length);		//read existing pixels into memory

@@ -35,6 +35,35 @@ public class ImageDataTests
 	}
 
 	[Fact]
+	public void FindCentroidsABlurredStarAtTheEdgeAndGivesUpOnAnEmptyBox()
+	{
+		var pixels = new float[40, 40];
+		for (int x = 0; x < 40; x++) for (int y = 0; y < 40; y++)
+			pixels[x, y] = (float)(1000 * Math.Exp(-((x - 20) * (x - 20) + (y - 20) * (y - 20)) / 8.0) + 1000 * Math.Exp(-((x - 38) * (x - 38) + (y - 10) * (y - 10)) / 8.0));
+		var img = new ImageData.Image(pixels) { CentroidBlurWeight = 1 };
+		ImageStar star = img.Find(new Point(21, 19), 0, 11, false);
+		Assert.Equal(20, star.X, 2);
+		Assert.Equal(20, star.Y, 2);
+		Assert.Equal(10, img.Find(new Point(37, 10), 0, 11, false).Y, 1);
+		Assert.Equal(-1, img.Find(new Point(7, 7), 0.5, 15, false).X);   // nothing above the background
+	}
+
+	[Fact]
+	public void AnInvertedColourFileShowsEachChannelInvertedOnce()
+	{
+		string png = Path.Combine(Path.GetTempPath(), "imagedata_argb.png");
+		using (var bmp = new Bitmap(4, 3, System.Drawing.Imaging.PixelFormat.Format32bppArgb))
+		{
+			for (int x = 0; x < 4; x++) for (int y = 0; y < 3; y++) bmp.SetPixel(x, y, Color.FromArgb(255, 200, 100, 50));
+			bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png);
+		}
+		var view = new View { Image = new ImageData.Image(png) };
+		view.Create(1);
+		view.Invert = true;
+		Assert.Equal(Color.FromArgb(255, 55, 155, 205), view.Bitmap.GetPixel(1, 1));
+	}
+
+	[Fact]
 	public void ResamplingKeepsAFlatFieldFlatAtTheNewSize()
 	{
 		var flat = new float[40, 30];
