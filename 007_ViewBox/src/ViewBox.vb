@@ -84,11 +84,12 @@ Public Class ViewBox
     End Sub
 
     ''' <summary>
-    ''' imageDisposalFlag is not set here.
+    ''' The image stays the caller's: imageDisposalFlag is cleared, so Clear leaves it alone.
     ''' </summary>
     Public Sub CreateFromImage(image As ImageData.Image)
         filename_ = image.Filename
         setView(image)
+        imageDisposalFlag = False
     End Sub
 
     Public Sub CreateFromStream(stream As Stream)
@@ -107,6 +108,7 @@ Public Class ViewBox
             End If
             ' Suppresses SizeChanged relayouts while the view is half built.
             creating = True
+            If view_ IsNot Nothing AndAlso view_.Image IsNot img Then Clear()
             view_ = New ImageData.View()
             view_.Image = img
             imageP = New Point(CInt(img.Width / 2.0), CInt(img.Height / 2.0))
@@ -256,7 +258,7 @@ Public Class ViewBox
             vscb.Size = New Size(vscb.Width, ClientRectangle.Height)
 
             canvas.Size = New Size(scaledWidth, ClientRectangle.Height)
-            canvas.Location = New Point(CInt((ClientRectangle.Width - canvas.Width) / 2.0 - vscb.Width), 0)
+            canvas.Location = New Point(CInt((ClientRectangle.Width - vscb.Width - canvas.Width) / 2.0), 0)
             srcx = 0
 
         ElseIf hscb.Visible Then
@@ -265,7 +267,7 @@ Public Class ViewBox
             hscb.Size = New Size(ClientRectangle.Width, hscb.Height)
 
             canvas.Size = New Size(ClientRectangle.Width, scaledHeight)
-            canvas.Location = New Point(0, CInt((ClientRectangle.Height - canvas.Height) / 2.0 - hscb.Height))
+            canvas.Location = New Point(0, CInt((ClientRectangle.Height - hscb.Height - canvas.Height) / 2.0))
             srcy = 0
 
         Else
@@ -326,7 +328,7 @@ Public Class ViewBox
     End Sub
 
     Public Sub Reset()
-        If view_ IsNot Nothing Then view_.Dispose()
+        If view_ IsNot Nothing Then view_.Dispose() : view_ = Nothing
         zoom_ = 0
     End Sub
 
@@ -709,9 +711,11 @@ Public Class ViewBox
     End Function
 
     Public Function ViewToImage(rect As Rectangle) As Rectangle
-        ' Only the location goes through the flip mapping; the size is just divided by the zoom.
+        ' Both corners go through the flip mapping and the one nearer the image origin is the
+        ' location; the size is just divided by the zoom.
         Dim p As Point = ViewToImage(rect.Location)
-        Return New Rectangle(p, _
+        Dim q As Point = ViewToImage(New Point(rect.Right - 1, rect.Bottom - 1))
+        Return New Rectangle(New Point(Math.Min(p.X, q.X), Math.Min(p.Y, q.Y)), _
                              New Size(CInt(rect.Width / zoomF), _
                                       CInt(rect.Height / zoomF)))
     End Function
@@ -719,7 +723,8 @@ Public Class ViewBox
 
     Public Function ViewToImage(rect As RectangleF) As RectangleF
         Dim p As PointF = ViewToImage(rect.Location)
-        Return New RectangleF(p, _
+        Dim q As PointF = ViewToImage(New PointF(rect.Right, rect.Bottom))
+        Return New RectangleF(New PointF(Math.Min(p.X, q.X), Math.Min(p.Y, q.Y)), _
                              New Size(CInt(rect.Width / zoomF), _
                                       CInt(rect.Height / zoomF)))
     End Function
@@ -906,7 +911,7 @@ Public Class ViewBox
         ElseIf vscbValue > vscb.Maximum Then
             vscbValue = vscb.Maximum
         End If
-        viewPoint = New Point(hscbValue, vscbValue)
+        viewPoint = New Point(CInt((hscbValue + canvas.Width / 2.0) / zoomF), CInt((vscbValue + canvas.Height / 2.0) / zoomF))
         canvas.Refresh()
         hscb.Value = hscbValue
         vscb.Value = vscbValue
