@@ -329,6 +329,8 @@ Public Class StarExtractor
             Dim outVal As Integer
             If x.FLUX_AUTO > y.FLUX_AUTO Then
                 outVal = -1
+            ElseIf x.FLUX_AUTO = y.FLUX_AUTO Then
+                outVal = 0
             Else
                 outVal = 1
             End If
@@ -955,9 +957,9 @@ Public Class StarExtractor
         Next
         ' One star needs no statistics; its own FWHM is returned.
         If usedStars_.Count = 1 Then
-            ' For a single star, AvgFluxArea is half of π·FLUX_RADIUS². A radius of 2 gives about
-            ' 6.28 pixels².
-            avgFluxArea_ = usedStars_(0).FLUX_RADIUS ^ 2 * Math.PI * 0.5
+            ' For a single star, AvgFluxArea is π·FLUX_RADIUS², as for many. A radius of 2 gives
+            ' about 12.57 pixels².
+            avgFluxArea_ = usedStars_(0).FLUX_RADIUS ^ 2 * Math.PI
             Return usedStars_(0).FWHM_IMAGE
         End If
 
@@ -1058,12 +1060,12 @@ Public Class StarExtractor
         sb.AppendLine("FLAG_IMAGE      flag.fits")
 
         'Allow user-defined changes in these parameters
-        sb.AppendLine("DETECT_MINAREA  " & DETECT_MINAREA.ToString)
+        sb.AppendLine("DETECT_MINAREA  " & DETECT_MINAREA.ToString(Globalization.CultureInfo.InvariantCulture))
         ' Detection threshold
-        sb.AppendLine("DETECT_THRESH   " & DETECT_THRESH.ToString)
+        sb.AppendLine("DETECT_THRESH   " & DETECT_THRESH.ToString(Globalization.CultureInfo.InvariantCulture))
 
         ' Analysis threshold
-        sb.AppendLine("ANALYSIS_THRESH " & ANALYSIS_THRESH.ToString)
+        sb.AppendLine("ANALYSIS_THRESH " & ANALYSIS_THRESH.ToString(Globalization.CultureInfo.InvariantCulture))
         ' RELATIVE makes DETECT_THRESH and ANALYSIS_THRESH count in background sigmas, e.g. 1.5
         ' means 1.5σ above background.
         sb.AppendLine("THRESH_TYPE     RELATIVE")
@@ -1103,20 +1105,20 @@ Public Class StarExtractor
         sb.AppendLine("MASK_TYPE       CORRECT")
 
         ' User-defined MAG_APER aperture diameter
-        sb.AppendLine("PHOT_APERTURES  " & PHOT_APERTURES.ToString)
+        sb.AppendLine("PHOT_APERTURES  " & PHOT_APERTURES.ToString(Globalization.CultureInfo.InvariantCulture))
 
         ' AutoPhoto minimum radius and Kron multiply (smaller radii for smaller minimum apertures)
-        sb.AppendLine("PHOT_AUTOPARAMS " & PHOT_AUTOPARAMS(0).ToString & " " & PHOT_AUTOPARAMS(1).ToString)
+        sb.AppendLine("PHOT_AUTOPARAMS " & PHOT_AUTOPARAMS(0).ToString(Globalization.CultureInfo.InvariantCulture) & " " & PHOT_AUTOPARAMS(1).ToString(Globalization.CultureInfo.InvariantCulture))
 
-        sb.AppendLine("SATUR_LEVEL     " & SATUR_LEVEL.ToString)
+        sb.AppendLine("SATUR_LEVEL     " & SATUR_LEVEL.ToString(Globalization.CultureInfo.InvariantCulture))
 
-        sb.AppendLine("MAG_ZEROPOINT   " & MAG_ZEROPOINT.ToString)
+        sb.AppendLine("MAG_ZEROPOINT   " & MAG_ZEROPOINT.ToString(Globalization.CultureInfo.InvariantCulture))
         sb.AppendLine("MAG_GAMMA       4.0")
         sb.AppendLine("GAIN            1.5 ")
         sb.AppendLine("PIXEL_SCALE     0.0")
 
         'User-defined value
-        sb.AppendLine("SEEING_FWHM     " & SEEING_FWHM.ToString)
+        sb.AppendLine("SEEING_FWHM     " & SEEING_FWHM.ToString(Globalization.CultureInfo.InvariantCulture))
 
         ' Filename must contain only valid filename characters...
         sb.AppendLine("STARNNW_NAME    " & extractorJobID_ & ".nnw")

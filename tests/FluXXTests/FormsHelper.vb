@@ -45,6 +45,17 @@ End Module
 Friend Module UserActions
     Friend Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
 
+    ''' <summary>Runs action under the named culture, as on a machine set to it.</summary>
+    Sub UnderCulture(name As String, action As Action)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name)
+        Try
+            action()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
     ''' <summary>The message of a message box.</summary>
     Function MessageText(box As Form) As String
         Return CStr(box.GetType.GetField("msgbox_text", Hidden).GetValue(box))

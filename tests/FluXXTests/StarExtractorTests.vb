@@ -38,7 +38,8 @@ Public Class StarExtractorTests
     Public Sub AChangedSettingReachesTheConfigurationFile()
         Dim sx As New StarExtractor("fluxxtest")
         sx.DETECT_THRESH = 7.5
-        sx.getObjects(WriteFrame("stars 1.fit", 200, 160, stars))
+        ' A comma culture writes the same file.
+        UnderCulture("de-DE", Sub() sx.getObjects(WriteFrame("stars 1.fit", 200, 160, stars)))
         Assert.Contains("DETECT_THRESH   7.5", IO.File.ReadAllText(Path.Combine(Path.GetTempPath(), "fluxxtest.sex")))
     End Sub
 
