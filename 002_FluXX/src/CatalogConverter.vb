@@ -153,7 +153,7 @@ ReadNextLine:
                                     row(dc) = resultCollection(i - 1)
                                 ElseIf (dc.DataType Is GetType(Double)) Then
                                     Dim dval As Double
-                                    If (Double.TryParse(resultCollection(i - 1), dval)) Then
+                                    If (Double.TryParse(resultCollection(i - 1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dval)) Then
                                         row(i) = dval
                                     Else
                                         ' A field that does not parse becomes NaN, not the 0.0
@@ -178,8 +178,8 @@ ReadNextLine:
                 End While
 
             Catch ex As Exception
-                ' On any exception, the whole input is copied to a temp file. The columns and rows
-                ' built so far are still returned.
+                ' On any exception, the whole input is copied to a temp file, whose name the
+                ' rethrown exception reports to the caller.
                 Dim tempFilename As String = Path.GetTempFileName
                 ' Rewinding needs a seekable stream. Both FileStream and MemoryStream are
                 ' seekable.
@@ -189,6 +189,7 @@ ReadNextLine:
                     strm.Read(buffer, 0, buffer.Length)
                     writeStream.Write(buffer, 0, buffer.Length)
                 End Using
+                Throw New Exception(ex.Message & " (catalog data saved to " & tempFilename & ")", ex)
             End Try
 
         End Using
@@ -211,7 +212,7 @@ ReadNextLine:
                 For Each s As String In values
                     If (IsNumeric(s)) Then
                         Dim d As Double
-                        If (Double.TryParse(s, d)) Then
+                        If (Double.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d)) Then
                             rtn.Add(d)
                         Else
                             Dim devl As Integer
@@ -232,7 +233,7 @@ ReadNextLine:
                 ' it returns Nothing.
                 If (val.Contains(".")) Then
                     Dim doubleVal As Double
-                    If (Double.TryParse(val, doubleVal)) Then
+                    If (Double.TryParse(val, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, doubleVal)) Then
                         Return doubleVal
                     Else
                         Return Nothing

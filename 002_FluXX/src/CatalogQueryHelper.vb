@@ -24,12 +24,12 @@ Public Class CatalogQueryHelper
         If Not url.EndsWith("/") Then url = url & "/"
         ' The catalog name is inserted unescaped.
         url = url & "?-source=" & catalog.Trim()
-        ' Formatting uses the current culture's decimal separator; an RA of 83.6331 gives
-        ' "83.633100" with a point separator.
-        url = url & "&-c.ra=" & ra.ToString("0.000000")
-        url = url & "&-c.dec=" & dec.ToString("0.000000")
+        ' Formatting uses the invariant culture's decimal point under any culture; an RA of
+        ' 83.6331 gives "83.633100".
+        url = url & "&-c.ra=" & ra.ToString("0.000000", Globalization.CultureInfo.InvariantCulture)
+        url = url & "&-c.dec=" & dec.ToString("0.000000", Globalization.CultureInfo.InvariantCulture)
         ' Radius is in arc-minutes with two decimals, so 2.5 gives "2.50".
-        url = url & "&-c.rm=" & radius.ToString("0.00")
+        url = url & "&-c.rm=" & radius.ToString("0.00", Globalization.CultureInfo.InvariantCulture)
         url = url & "&-out.max=" & maxCount.ToString
         If fields IsNot Nothing Then
             ' An empty list yields an empty string, while Nothing requests all columns.
@@ -73,10 +73,10 @@ Public Class CatalogQueryHelper
         ' End with a "/"
         If Not url.EndsWith("/") Then url = url & "/"
         url = url & "?-source=" & catalog.Trim()
-        url = url & "&-c.ra=" & ra.ToString("0.000000")
-        url = url & "&-c.dec=" & dec.ToString("0.000000")
+        url = url & "&-c.ra=" & ra.ToString("0.000000", Globalization.CultureInfo.InvariantCulture)
+        url = url & "&-c.dec=" & dec.ToString("0.000000", Globalization.CultureInfo.InvariantCulture)
         ' The box is width/height with one decimal, so 10 and 5 give "10.0/5.0".
-        url = url & "&-c.bm=" & width.ToString("0.0") & "/" & height.ToString("0.0")
+        url = url & "&-c.bm=" & width.ToString("0.0", Globalization.CultureInfo.InvariantCulture) & "/" & height.ToString("0.0", Globalization.CultureInfo.InvariantCulture)
         url = url & "&-out.max=" & maxCount.ToString
         If fields IsNot Nothing Then
             ' Unlike the cone query, an empty list gives a bare "&-out=" and "all" has no special

@@ -52,11 +52,11 @@ Public Class DownloadHelper
     End Sub
 
     ''' <summary>
-    ''' Raised after success, failure or cancellation alike, because the status in e is not passed
-    ''' on.
+    ''' Raised only after success: a failed or cancelled download leaves no finished file to
+    ''' hand on.
     ''' </summary>
     Private Sub web_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles web.DownloadFileCompleted
-        RaiseEvent DownloadFileCompleted(Me, filename_)
+        If e.Error Is Nothing AndAlso Not e.Cancelled Then RaiseEvent DownloadFileCompleted(Me, filename_)
     End Sub
     Private Sub web_DownloadProgressChanged(sender As Object, e As System.Net.DownloadProgressChangedEventArgs) Handles web.DownloadProgressChanged
         RaiseEvent DownloadProgress(Me, e)

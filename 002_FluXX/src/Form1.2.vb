@@ -116,6 +116,7 @@ Partial Public Class Form1
             If Not samp.valid Then
                 wrt("Error scanning " & samp.Filename + vbNewLine & samp.errText)
                 wf.abort()
+                Cursor = Cursors.Default
                 Return
             End If
         Next
@@ -172,14 +173,21 @@ Partial Public Class Form1
 
                 If Not wcs Is Nothing Then
                     For Each star In starCollections(channel)
-                        wcs.XYtoSKY(star.X_IMAGE, star.Y_IMAGE)
-                        ' RightAscension is in hours and is stored in degrees. For example, 2 h
-                        ' becomes 30 degrees.
-                        star.setCoordinates(wcs.RightAscension * 15, wcs.Declination)
+                        ' The channels share wcs and its output properties, so one conversion and
+                        ' its read run at a time.
+                        SyncLock wcs
+                            wcs.XYtoSKY(star.X_IMAGE, star.Y_IMAGE)
+                            ' RightAscension is in hours and is stored in degrees. For example, 2 h
+                            ' becomes 30 degrees.
+                            star.setCoordinates(wcs.RightAscension * 15, wcs.Declination)
+                        End SyncLock
                     Next
                 End If
 
             Catch ex As Exception
+                ' No stale or partial list stays: the empty one stops the workflow, and the file
+                ' date is not stored, so the next run scans it again.
+                starCollections(channel) = New List(Of SExtractor.SExtractor.StarExtractor.star)
                 MsgBox("Error scanning file " & filename & vbCrLf & ex.Message, MsgBoxStyle.Information + MsgBoxStyle.SystemModal)
             End Try
         End If

@@ -58,12 +58,12 @@ Partial Public Class Form1
 
         Dim query As String = "Used = False"
         If catalogName = SDSS Then
-            query += " AND (gmag <= " + maxMag.ToString + " And gmag >= " + minMag.ToString + ")"
+            query += " AND (gmag <= " + maxMag.ToString(Globalization.CultureInfo.InvariantCulture) + " And gmag >= " + minMag.ToString(Globalization.CultureInfo.InvariantCulture) + ")"
             If cbSDSSStarsOnly.Checked Then
                 query += " And (cl = 6 OR cl = 3)"
             End If
         ElseIf catalogName = APASS Then
-            query += " AND  (Vmag <= " + maxMag.ToString + " And Vmag >= " + minMag.ToString + ") And nobs>=" + nobs.ToString
+            query += " AND  (Vmag <= " + maxMag.ToString(Globalization.CultureInfo.InvariantCulture) + " And Vmag >= " + minMag.ToString(Globalization.CultureInfo.InvariantCulture) + ") And nobs>=" + nobs.ToString
 
         End If
         catalog.RowFilter = query
@@ -390,6 +390,7 @@ Partial Public Class Form1
         ' initialize values
         b = 0
         c = 0
+        regError = 0
         iter = 1
         Dim p As Double = 1
         Do
@@ -652,7 +653,7 @@ Partial Public Class Form1
 
             updateDropDownList()
         Catch ex As Exception
-
+            wrt("Results not saved: " & ex.Message)
         End Try
     End Sub
 

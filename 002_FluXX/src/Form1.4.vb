@@ -496,6 +496,10 @@ Partial Public Class Form1
                 x.read(filename)
                 If x.buffer Is Nothing Then
                     wrt("XISF file read error")
+                    ' The channel keeps its previous file, raw name and text alike.
+                    fileTextBoxes(index).Text = IO.Path.GetFileName(rawFileNames(index))
+                    Me.Cursor = Cursors.Default
+                    Return
                 Else
                     ' The converted copy is named after the source base name plus .fit. Any
                     ' earlier copy with that name is replaced.
@@ -537,8 +541,9 @@ Partial Public Class Form1
                 End Try
                 f.Close()
 
-                ' If the header cannot be read or is not valid, fileNames(index) is not assigned
-                ' on this path.
+                ' If the header cannot be read or is not valid, the channel keeps its previous file:
+                ' neither fileNames(index) nor rawFileNames(index) is assigned, and the box shows it.
+                If Not f.Valid Then fileTextBoxes(index).Text = IO.Path.GetFileName(rawFileNames(index)) : Return
                 If f.Valid Then
                     If f.BITPIX < 0 Then
                         ' ok
@@ -555,6 +560,7 @@ Partial Public Class Form1
                             fileNames(index) = s
                             wrt("File " & IO.Path.GetFileName(filename) & " normalized and saved as " & s)
                         Else
+                            ff.Dispose()
                             fileNames(index) = filename
                             checklabels(index).Text = ""
                             wrt("File read OK: " & IO.Path.GetFileName(filename))
@@ -566,6 +572,7 @@ Partial Public Class Form1
                         s = workingDirectory & IO.Path.GetFileName(filename)
                         If IO.File.Exists(s) Then IO.File.Delete(s)
                         ff.Save(s, True)
+                        ff.Dispose()
                         fileNames(index) = s
                         wrt("File " & IO.Path.GetFileName(filename) & " converted and normalized to float, saved as " & s)
                     Else

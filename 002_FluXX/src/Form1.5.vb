@@ -17,6 +17,7 @@ Partial Public Class Form1
             Try
                 wcs = New WCSTransform.WCS(wcsFilename)
             Catch ex As Exception
+                wcs = Nothing   ' the previous solution is not this file's
                 MsgBox("Error reading " & wcsFilename & vbCrLf & wcsFilename & vbCrLf & ex.Message, MsgBoxStyle.Critical Or MsgBoxStyle.SystemModal)
             End Try
             ' A WCS that cannot be read or is not valid turns plate solving back on, clears the
@@ -641,9 +642,9 @@ Partial Public Class Form1
                                 If lastNodeType = "oname" Then
                                     oname = objxmlTextReader.Value
                                 ElseIf lastNodeType = "jradeg" Then
-                                    ra = CDbl(objxmlTextReader.Value)
+                                    ra = Double.Parse(objxmlTextReader.Value, Globalization.CultureInfo.InvariantCulture)
                                 ElseIf lastNodeType = "jdedeg" Then
-                                    dec = CDbl(objxmlTextReader.Value)
+                                    dec = Double.Parse(objxmlTextReader.Value, Globalization.CultureInfo.InvariantCulture)
                                 ElseIf lastNodeType = "alias" Then
                                     aliasnames.Add(objxmlTextReader.Value)
                                 End If

@@ -317,8 +317,8 @@ Partial Public Class Form1
             resetGUI()
             ' FindRows searches on the sort key, so Sort must be set to Object before the lookup.
             ' The menu item text is the object name. If there is no match, indexing (0) throws.
-            ' That exception and any later conversion error are swallowed, so the form can be left
-            ' reset and only partly filled.
+            ' That exception and any later conversion error are written to the log; the form can
+            ' be left reset and only partly filled.
             recentSolutionsView.Sort = "Object"
             Dim row As DataRow = recentSolutionsView.FindRows(e.ClickedItem.Text)(0).Row
             storeFilename(CStr(row.Item("filenameR")), 0)
@@ -342,7 +342,7 @@ Partial Public Class Form1
             numNobs.Value = CDec(row.Item("Nobs"))
             cbSDSSStarsOnly.Checked = CBool(row.Item("Stars"))
         Catch ex As Exception
-
+            wrt("Recent solution " & e.ClickedItem.Text & " not restored: " & ex.Message)
         End Try
     End Sub
     Public Property Extinction_R As Double
@@ -352,8 +352,10 @@ Partial Public Class Form1
         Set(value As Double)
             Extinction_R_ = value
             ' Tag keeps the last accepted value, and the TextChanged handler restores from it.
-            ' Setting Text here raises TextChanged again with text that parses.
-            toolRExtinction.Text = Extinction_R_.ToString()
+            ' Setting Text here raises TextChanged again with text that parses. Text that already
+            ' reads as the value, such as "0." while typing 0.5, stays as typed.
+            Dim typed As Double
+            toolRExtinction.Text = If(Double.TryParse(toolRExtinction.Text, typed) AndAlso typed = value, toolRExtinction.Text, Extinction_R_.ToString())
             toolRExtinction.Tag = value
         End Set
     End Property
@@ -363,7 +365,8 @@ Partial Public Class Form1
         End Get
         Set(value As Double)
             Extinction_G_ = value
-            toolGExtinction.Text = Extinction_G_.ToString()
+            Dim typed As Double
+            toolGExtinction.Text = If(Double.TryParse(toolGExtinction.Text, typed) AndAlso typed = value, toolGExtinction.Text, Extinction_G_.ToString())
             toolGExtinction.Tag = value
         End Set
     End Property
@@ -373,7 +376,8 @@ Partial Public Class Form1
         End Get
         Set(value As Double)
             Extinction_B_ = value
-            toolBExtinction.Text = Extinction_B_.ToString()
+            Dim typed As Double
+            toolBExtinction.Text = If(Double.TryParse(toolBExtinction.Text, typed) AndAlso typed = value, toolBExtinction.Text, Extinction_B_.ToString())
             toolBExtinction.Tag = value
         End Set
     End Property

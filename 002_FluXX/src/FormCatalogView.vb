@@ -117,10 +117,14 @@ Public Class FormCatalogView
         ' forth between windows.
         If (catalog.recordValid AndAlso catalog.ID = id) Then Exit Sub
         With catalog
-            ' The filter is cleared so Find can reach every row; the grid is bound to this View,
-            ' so the found index is also the grid row.
+            ' The filter is cleared so every row can be reached; the grid is bound to this View,
+            ' so the found index is also the grid row. A header click may have sorted the grid by
+            ' another column, so the row is looked up by its ID rather than by the sort key.
             .View.RowFilter = ""
-            Dim row As Integer = .View.Find(id)
+            Dim row As Integer = -1
+            For i As Integer = 0 To .View.Count - 1
+                If .View(i)("ID").ToString = id Then row = i : Exit For
+            Next
             If (row > -1) Then
                 dgv.ClearSelection()
                 dgv.Rows(row).Selected = True

@@ -61,6 +61,7 @@ Partial Class FormDetectedStars
         Me.dgv.Dock = System.Windows.Forms.DockStyle.Fill
         Me.dgv.Location = New System.Drawing.Point(0, 0)
         Me.dgv.MultiSelect = False
+        Me.dgv.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect
         Me.dgv.Name = "dgv"
         Me.dgv.Size = New System.Drawing.Size(685, 551)
         Me.dgv.TabIndex = 2

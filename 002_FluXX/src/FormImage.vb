@@ -89,6 +89,7 @@ Public Class FormImage
 			Me.catalog = catalog.clone
 		Else
 			rbCatalog.Enabled = False
+			cbStarInfo.Enabled = False   ' star info looks each click up in the catalog
 		End If
 
 		WCS = WCS_
@@ -247,7 +248,7 @@ Public Class FormImage
 			Next
 		End If
 
-		If joinedStar IsNot Nothing Then
+		If joinedStar IsNot Nothing AndAlso extractedStar IsNot Nothing Then
 			add("Image", "", "all channels joined")
 			starLoc = New PointF(extractedStar.X_IMAGE, extractedStar.Y_IMAGE)
 			add("Image", "", "")
@@ -601,11 +602,14 @@ Public Class FormImage
 
 	Private Sub plotCatalogStars(ByVal g As Graphics)
 		Using plotPen As New Pen(Color.Cyan)
+			' Painting keeps the record that the selection logic has chosen.
+			Dim selected As Integer = catalog.RecordIndex
 			For Each row As DataRow In catalog.Table.Rows
 				Dim cp = vbx.ImageToView(New PointF(CSng(row("X")), CSng(row("Y"))))
 				plotS(g, plotPen, cp)
 				catalog.moveToNext()
 			Next
+			catalog.RecordIndex = selected
 		End Using
 	End Sub
 

@@ -34,7 +34,7 @@ Public Class FormStarInfo
     Private Sub FormStarInfo_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
         ' This handler can run before Load adds the columns, and Columns(2) would then throw.
         If dgv.ColumnCount > 0 Then
-            dgv.Columns(2).Width = Math.Max(dgv.ClientRectangle.Width, dgv.ClientRectangle.Width - dgv.Columns(0).Width - dgv.Columns(1).Width - 2)
+            dgv.Columns(2).Width = Math.Max(dgv.Columns(2).MinimumWidth, dgv.ClientRectangle.Width - dgv.Columns(0).Width - dgv.Columns(1).Width - 2)
         End If
     End Sub
 End Class

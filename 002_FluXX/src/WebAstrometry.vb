@@ -175,6 +175,7 @@ Public Class WebAstrometry
         If imagebuffer Is Nothing Then Return False
 
         bgwSolver = New BackgroundWorker
+        isBusy = True
         With bgwSolver
             .WorkerReportsProgress = True
             .WorkerSupportsCancellation = True
@@ -326,6 +327,7 @@ Public Class WebAstrometry
     End Sub
 
     Private Sub bgwSolver_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles bgwSolver.RunWorkerCompleted
+        isBusy = False
         wrt("Success " & success_.ToString)
         Try
             If success_ Then
@@ -437,9 +439,9 @@ Public Class WebAstrometry
                     .Method = "POST"
                     .ContentLength = bytearray.Length
                     .ContentType = "application/x-www-form-urlencoded"
-                    Dim datastream As Stream = .GetRequestStream()
-                    datastream.Write(bytearray, 0, bytearray.Length)
-                    datastream.Close()
+                    Using datastream As Stream = .GetRequestStream()
+                        datastream.Write(bytearray, 0, bytearray.Length)
+                    End Using
                 End If
 
                 Using response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)

@@ -232,7 +232,7 @@ Public Class Workflow
   End Sub
   Public ReadOnly Property pending As Boolean
     Get
-      Return index < all.Count - 1
+      Return index < all.Count
     End Get
   End Property
   Public Function scheduled(ByVal m As WorkProcess) As Boolean

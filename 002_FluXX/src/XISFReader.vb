@@ -238,11 +238,12 @@ Public Class XISFReader : Implements IDisposable
                     End If
                 End If
 
-                If buffer IsNot Nothing And Not String.IsNullOrEmpty(metadata.CompressionMethod) And Not String.IsNullOrEmpty(Attributes.compression) Then
+                ' The block's own compression attribute names its codec, e.g. "zlib+sh:24:2".
+                If buffer IsNot Nothing And Not String.IsNullOrEmpty(Attributes.compression) Then
                     If originalLen > 0 Then
-                        buffer_ = decompress(buffer_, wordLen, metadata.CompressionMethod, originalLen)
+                        buffer_ = decompress(buffer_, wordLen, Attributes.compression, originalLen)
                     Else
-                        MsgBox("XISF error, the original file length is onknown. Decompression " & metadata.CompressionMethod & " skipped", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, "Compression attribute missing")
+                        MsgBox("XISF error, the original file length is onknown. Decompression " & Attributes.compression & " skipped", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, "Compression attribute missing")
                     End If
 
                 End If
@@ -369,7 +370,8 @@ Public Class XISFReader : Implements IDisposable
                     End If
                 Case XmlNodeType.Text
                 Case XmlNodeType.EndElement
-                    Exit Do
+                    ' A child with text content, such as a string Property, ends before the Image.
+                    If reader.Name = "Image" Then Exit Do
 
             End Select
 

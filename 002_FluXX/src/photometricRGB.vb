@@ -355,7 +355,7 @@ Public Class PhotometricRGB
             verification()
             ' Magnitudes, fluxes and IDs are filled only for a valid table whose stored center
             ' matches the WCS reference point to within 1e-6 degrees.
-            If valid_ AndAlso (arcdiff(wcs.CRVAL1, catRAJ2000_) < 0.000001 And arcdiff(wcs.CRVAL2, catDEJ2000_) < 0.000001) Then
+            If valid_ AndAlso (Math.Abs(arcdiff(wcs.CRVAL1, catRAJ2000_)) < 0.000001 And Math.Abs(arcdiff(wcs.CRVAL2, catDEJ2000_)) < 0.000001) Then
                 For Each r As DataRow In table_.Rows
                     'transform
                     Select Case Me.catalogName
@@ -377,6 +377,8 @@ Public Class PhotometricRGB
                 table_.AcceptChanges()
             End If
         End With
+        ' As for a catalog read from a file, EOT, ViewCount and the record accessors need the view.
+        If valid_ Then view_ = New DataView(table_)
 
     End Sub
     Private filename As String = String.Empty
@@ -416,8 +418,8 @@ Public Class PhotometricRGB
         If filename <> Me.filename Then table_.WriteXml(filename, XmlWriteMode.WriteSchema)
     End Sub
     Private Sub verification()
-        ' Exceptions are swallowed here, so valid_ keeps the last value assigned before the
-        ' failure.
+        ' An exception, such as a stored property that does not convert, leaves the catalog
+        ' invalid.
         Try
             With table_
                 Dim magicCheck As String = .ExtendedProperties.Item("MagicNumber")
@@ -494,6 +496,7 @@ Public Class PhotometricRGB
                 End If
             End With
         Catch ex As Exception
+            valid_ = False
         End Try
     End Sub
 
@@ -545,7 +548,7 @@ Public Class PhotometricRGB
         Dim Tgp As Double = gp - -0.035 * (gp - rp - 0.53)
         Dim Trp As Double = rp - -0.035 * (rp - ip - 0.21)
         'Color transform Fiorucci & Munari (2003)
-        Dim Tr As Double = Trp - 0.1837 * (V - Trp) - 0.0971
+        Dim Tr As Double = Trp - 0.1837 * (Tgp - Trp) - 0.0971
         row.Item(colRFlux) = flux(Tr, -21.61)
         row.Item(colGFlux) = flux(V, -21.12)
         row.Item(colBFlux) = flux(B, -20.45)

@@ -17,15 +17,20 @@ Public Class JobsTests
     <Fact>
     Public Sub LoadingAFrameTakesItsHeaderAndReportsAFileItCannotRead()
         Using f = ShowMain()
-            Drop(f.tb0, WriteRGB("load", {1, 1, 1}, Header("M67 load"))(0))
+            Dim frames = WriteRGB("load", {1, 1, 1}, Header("M67 load"))
+            Drop(f.tb0, frames(0))
             Assert.Equal("M67 load", f.tbObject.Text)
             Assert.Equal("08 51 18.000", f.tbRa.Text)
             Assert.Equal("+11 48 00.00", f.tbDec.Text)
             Assert.True(File.Exists(Path.Combine(WorkingDirectory, "load_R.fit")), "normalised copy")
             Dim bad As String = Path.Combine(TempDir, "bad.fit")
             File.WriteAllText(bad, "no FITS here")
+            Drop(f.tb1, frames(1))
             Drop(f.tb1, bad)
             Assert.Contains("bad.fit", f.rtb.Text.Split({vbLf}, StringSplitOptions.None).Last(Function(l) l.Trim <> ""))
+            ' The channel keeps its file, for processing and for its header alike.
+            Assert.Equal("load_G.fit", f.tb1.Text)
+            Assert.Equal(frames(1), CType(GetType(Form1).GetField("rawFileNames", Hidden).GetValue(f), String())(1))
             Assert.False(f.btnEvaluation.Enabled)
         End Using
     End Sub
@@ -79,6 +84,11 @@ Public Class JobsTests
             f.toolSolveFile.PerformClick()
             Assert.True(StandIn.WaitFor(Function() f.rtb.Text.Contains("File saved"), 120), f.rtb.Text)
             Assert.True(File.Exists(Path.Combine(WorkingDirectory, "M67solvefile.wcs")))
+            ' Without a catalog the image offers no star info, which looks each click up in it.
+            f.toolImageR.PerformClick()
+            Using image = Application.OpenForms.OfType(Of FormImage).Single
+                Assert.False(image.cbStarInfo.Enabled)
+            End Using
         End Using
     End Sub
 
@@ -105,6 +115,8 @@ Public Class JobsTests
             Evaluate(f, WriteRGB("servers", {1, 1, 1}, Header("M67 servers")))
             Assert.Contains("Login http://127.0.0.1:8080/api/login", f.rtb.Text)
             Assert.Contains("Read APASS from http://vizier.nao.ac.jp/", f.rtb.Text)
+            ' The frames' red follows the catalog's g'r' colour.
+            Assert.InRange(Double.Parse(f.tbR.Text, Globalization.CultureInfo.InvariantCulture), 0.95, 1.05)
             f.ToolAstrometryServer.SelectedItem = "Astrometry.Net"
             f.ToolServer.SelectedItem = "Strasbourg"
             f.cmbCatalogs.SelectedItem = "SDSS-DR9"
@@ -199,6 +211,16 @@ Public Class JobsTests
             Assert.Contains(notes, Function(t) Text.RegularExpressions.Regex.IsMatch(t, "^ *\d+\.\d{6} +\d+\.\d{6}\r?$", Text.RegularExpressions.RegexOptions.Multiline))
             Assert.True(open.OfType(Of FormCatalogView).Single.dgv.Rows.Count > 20)
             Assert.True(open.OfType(Of FormDetectedStars).Single.dgv.Rows.Count > 20)
+            ' A click on a star's cell selects its row; a record chosen elsewhere is found in a
+            ' catalog grid sorted by another column.
+            Dim detected = open.OfType(Of FormDetectedStars).Single.dgv
+            detected.CurrentCell = detected.Rows(2).Cells(1)
+            Assert.Equal(1, detected.SelectedRows.Count)
+            Dim catalogView = open.OfType(Of FormCatalogView).Single
+            catalogView.dgv.Sort(catalogView.dgv.Columns("DEJ2000"), System.ComponentModel.ListSortDirection.Descending)
+            Dim id = CStr(catalogView.dgv.Rows(7).Cells("ID").Value)
+            catalogView.selectCatalogRecord(f, id)
+            Assert.Equal(id, CStr(catalogView.dgv.SelectedRows(0).Cells("ID").Value))
             Dim image = open.OfType(Of FormImage).Single
             Dim star = CType(GetType(FormImage).GetField("channelExtractedStars", Hidden).GetValue(image), SExtractor.SExtractor.StarExtractor.star())(0)
             image.cbStarInfo.Checked = True
@@ -230,6 +252,8 @@ Public Class JobsTests
     <Fact>
     Public Sub ExtinctionValuesAreSetAndInvalidTextIsRestored()
         Using f = ShowMain()
+            f.toolRExtinction.Text = "0."
+            Assert.Equal("0.", f.toolRExtinction.Text)
             f.toolRExtinction.Text = "0.15"
             Assert.Equal(0.15, f.Extinction_R)
             WithDialog(Of Form)(Sub() f.toolRExtinction.Text = "abc", Sub(m) Assert.Equal("old value restored", m.Text))

@@ -12,6 +12,9 @@ Public Class WebServicesTests
         AddHandler astrometry.AstrometryFailed, Sub(s) finished = True
         astrometry.APIKey = key
         Assert.True(astrometry.Solve("http://nova.astrometry.net/"))
+        ' A second solve waits until the first has ended.
+        WithDialog(Of Windows.Forms.Form)(Sub() Assert.False(astrometry.Solve("http://nova.astrometry.net/")),
+                                          Sub(m) Assert.Equal("Solver is busy", MessageText(m)))
         Assert.True(StandIn.WaitFor(Function() finished, 180), "no answer from the solver")
         Return astrometry
     End Function
@@ -52,6 +55,8 @@ Public Class WebServicesTests
         End Using
         Dim table As DataTable = CatalogConverter.catalogStringToDatatable(result, "M 67")
         Assert.Equal(60.0, CDbl(table.ExtendedProperties("Radius")))
+        ' A column line it cannot read fails the conversion instead of giving a shorter table.
+        Assert.ThrowsAny(Of Exception)(Function() CatalogConverter.catalogStringToDatatable("#Column" & vbTab & "gmag" & vbLf & result, "M 67"))
         Assert.InRange(table.Rows.Count, 10, 66)
         For Each row As DataRow In table.Rows
             Dim dra As Double = (CDbl(row("RAJ2000")) - CentreRa) * Math.Cos(CentreDec * Math.PI / 180)

@@ -14,6 +14,7 @@ Public Class XISFReaderTests
         Dim xml As String = "<?xml version=""1.0"" encoding=""UTF-8""?><xisf version=""1.0"">" &
             "<Image geometry=""4:3:1"" sampleFormat=""UInt16"" colorSpace=""Gray"" location=""attachment:" & dataOffset & ":" & block.Length & """" &
             If(compression Is Nothing, "", " compression=""" & compression & """") & ">" &
+            "<Property id=""Observation:Object:Name"" type=""String"">M 67</Property>" &
             "<FITSKeyword name=""OBJECT"" value=""'M 67'"" comment=""""/></Image>" &
             "<Metadata><Property id=""XISF:CreatorOS"" type=""String"">Windows</Property>" &
             If(method Is Nothing, "", "<Property id=""XISF:CompressionMethod"" type=""String"">" & method & "</Property>") &
@@ -85,6 +86,7 @@ Public Class XISFReaderTests
         Dim variants = {
             WriteXISF("zlib", Zlib(raw), "zlib", "zlib:" & raw.Length),
             WriteXISF("zlibsh", Zlib(Shuffle(raw, 2)), "zlib+sh", "zlib+sh:" & raw.Length & ":2"),
+            WriteXISF("zlibshbare", Zlib(Shuffle(raw, 2)), Nothing, "zlib+sh:" & raw.Length & ":2"),
             WriteXISF("lz4", LZ4.LZ4Codec.Encode(raw, 0, raw.Length), "lz4", "lz4:" & raw.Length)}
         For Each file In variants
             Assert.Equal(plain, Converted(file))

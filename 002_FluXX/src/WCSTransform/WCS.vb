@@ -79,9 +79,12 @@ Namespace WCSTransform
         ''' <param name="filename">The FITS File to read the Header</param>
         Public Sub New(ByVal filename As String)
             Dim FITS As FITSIO.FITSHeader = New FITSIO.FITSHeader(filename)
-            FITS.read()
-            init(FITS)
-            FITS.Close()
+            Try
+                FITS.read()
+                init(FITS)
+            Finally
+                FITS.Close()
+            End Try
             FITS = Nothing
         End Sub
 
@@ -813,7 +816,7 @@ Namespace WCSTransform
             If (year < 1582) Or (year = 1582 And ((month < 10) Or (month = 10 And day < 15))) Then
 
                 jday = CType(367 * year -
-                        Int(7 * (Int(year - 5001 + Fix(((month - 9) / 7))) / 4)) _
+                        Int(7 * (Int(year + 5001 + Fix(((month - 9) / 7))) / 4)) _
                         + Int(275 * month / 9) _
                         + day + 1.729777 * (10 ^ 6), Integer)
             Else
