@@ -543,7 +543,6 @@ Partial Public Class Form1
 
                 ' If the header cannot be read or is not valid, the channel keeps its previous file:
                 ' neither fileNames(index) nor rawFileNames(index) is assigned, and the box shows it.
-                If Not f.Valid Then fileTextBoxes(index).Text = IO.Path.GetFileName(rawFileNames(index)) : Return
                 If f.Valid Then
                     If f.BITPIX < 0 Then
                         ' ok
@@ -587,6 +586,9 @@ Partial Public Class Form1
 
                     fileTextBoxes(index).Text = IO.Path.GetFileName(filename)
 
+                Else
+                    fileTextBoxes(index).Text = IO.Path.GetFileName(rawFileNames(index))
+                    Return
                 End If 'f.Valid
             End If
         Else
