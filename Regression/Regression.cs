@@ -14,16 +14,15 @@ namespace Regression
             int count = points.Count;
             if (count >= 2)
             {
-                double[] array = new double[count - 1 + 1];
-                double[] array2 = new double[count - 1 + 1];
-                int num = count - 1;
-                for (int i = 0; i <= num; i++)
+                double[] x = new double[count];
+                double[] y = new double[count];
+                for (int i = 0; i < count; i++)
                 {
-                    object item = points[i];
-                    array[i] = Conversions.ToDouble(NewLateBinding.LateIndexGet(item, new object[] { 0 }, null));
-                    array2[i] = Conversions.ToDouble(NewLateBinding.LateIndexGet(item, new object[] { 1 }, null));
+                    object point = points[i];
+                    x[i] = Conversions.ToDouble(NewLateBinding.LateIndexGet(point, new object[] { 0 }, null));
+                    y[i] = Conversions.ToDouble(NewLateBinding.LateIndexGet(point, new object[] { 1 }, null));
                 }
-                LinearRegression(array, array2, ref b, ref c);
+                LinearRegression(x, y, ref b, ref c);
             }
         }
         public static void LinearRegression(double[,] points, ref double b, ref double c)
@@ -31,51 +30,42 @@ namespace Regression
             int length = points.GetLength(0);
             if (length >= 2)
             {
-                double[] array = (double[]) Array.CreateInstance(typeof(double), length);
-                double[] array2 = (double[]) Array.CreateInstance(typeof(double), length);
-                int num = length - 1;
-                for (int i = 0; i <= num; i++)
+                double[] x = new double[length];
+                double[] y = new double[length];
+                for (int i = 0; i < length; i++)
                 {
-                    array[i] = points[i, 0];
-                    array2[i] = points[i, 1];
+                    x[i] = points[i, 0];
+                    y[i] = points[i, 1];
                 }
-                LinearRegression(array, array2, ref b, ref c);
+                LinearRegression(x, y, ref b, ref c);
             }
         }
         public static void LinearRegression(double[] x, double[] y, ref double b, ref double c)
         {
-            int num = x.Length;
-            if (num >= 2)
+            int n = x.Length;
+            if (n >= 2)
             {
-                double num2 = 0.0;
-                double num3 = 0.0;
-                int num4 = num - 1;
+                double meanX = 0.0;
+                double meanY = 0.0;
                 int i;
-                for (i = 0; i <= num4; i++)
+                for (i = 0; i < n; i++)
                 {
-                    checked
-                    {
-                        num2 += x[i];
-                        num3 += y[i];
-                    }
+                    meanX += x[i];
+                    meanY += y[i];
                 }
-                num2 /= (double)num;
-                num3 /= (double)num;
-                double num5 = 0.0;
-                double num6 = 0.0;
-                num4 = num - 1;
-                for (i = 0; i <= num4; i++)
+                meanX /= n;
+                meanY /= n;
+                double sumXY = 0.0;
+                double sumXX = 0.0;
+                for (i = 0; i < n; i++)
                 {
-                    checked
-                    {
-                        num5 += (x[i] - num2) * (y[i] - num3);
-                        num6 += Math.Pow(x[i] - num2, 2.0);
-                    }
+                    sumXY += (x[i] - meanX) * (y[i] - meanY);
+                    sumXX += Math.Pow(x[i] - meanX, 2.0);
                 }
-                if (!(num6 < 1E-16))
+                if (!(sumXX < 1E-16))
                 {
-                    c = num5 / num6;
-                    b = num3 - c * num2;
+                    c = sumXY / sumXX;
+                    b = meanY - c * meanX;
                 }
             }
         }
@@ -83,89 +73,82 @@ namespace Regression
         public static void ParabelRegression(double[,] table1, ref double a, ref double b, ref double c, ref double xs, ref double ys)
         {
             int length = table1.GetLength(0);
-            double num = 0.0;
-            double num2 = 0.0;
-            double num3 = 0.0;
-            double num4 = 0.0;
-            double num5 = 0.0;
-            double num6 = 0.0;
-            double num7 = 0.0;
-            int num8 = length - 1;
+            double sumX = 0.0;
+            double sumY = 0.0;
+            double sumXY = 0.0;
+            double sumXX = 0.0;
+            double sumXXX = 0.0;
+            double sumXXXX = 0.0;
+            double sumXXY = 0.0;
             int i;
-            for (i = 0; i <= num8; i++)
+            for (i = 0; i < length; i++)
             {
-                checked
-                {
-                    double num9 = table1[i, 0];
-                    double num10 = table1[i, 1];
-                    num += num9;
-                    num2 += num10;
-                    num3 += num9 * num10;
-                    num4 += num9 * num9;
-                    num7 += num9 * num9 * num10;
-                    num5 += num9 * num9 * num9;
-                    num6 += num9 * num9 * num9 * num9;
-                }
+                double x = table1[i, 0];
+                double y = table1[i, 1];
+                sumX += x;
+                sumY += y;
+                sumXY += x * y;
+                sumXX += x * x;
+                sumXXY += x * x * y;
+                sumXXX += x * x * x;
+                sumXXXX += x * x * x * x;
             }
-            double[,] array2 = new double[,]
+            double[,] matrix = new double[,]
             {
                 {
-                    (double)length,
-                    num,
-                    num4
+                    length,
+                    sumX,
+                    sumXX
                 },
                 {
-                    num,
-                    num4,
-                    num5
+                    sumX,
+                    sumXX,
+                    sumXXX
                 },
 
                 {
-                    num4,
-                    num5,
-                    num6
+                    sumXX,
+                    sumXXX,
+                    sumXXXX
                 }
             };
-            checked
-            {
-                double num17 = Determinant3(array2);
-                array2[0, 0] = num2;
-                array2[0, 1] = num3;
-                array2[0, 2] = num7;
-                array2[1, 0] = num;
-                array2[1, 1] = num4;
-                array2[1, 2] = num5;
-                array2[2, 0] = num4;
-                array2[2, 1] = num5;
-                array2[2, 2] = num6;
-                double num18 = Determinant3(array2);
-                array2[0, 0] = (double)length;
-                array2[0, 1] = num;
-                array2[0, 2] = num4;
+            double det = Determinant3(matrix);
+            matrix[0, 0] = sumY;
+            matrix[0, 1] = sumXY;
+            matrix[0, 2] = sumXXY;
+            matrix[1, 0] = sumX;
+            matrix[1, 1] = sumXX;
+            matrix[1, 2] = sumXXX;
+            matrix[2, 0] = sumXX;
+            matrix[2, 1] = sumXXX;
+            matrix[2, 2] = sumXXXX;
+            double detC = Determinant3(matrix);
+            matrix[0, 0] = length;
+            matrix[0, 1] = sumX;
+            matrix[0, 2] = sumXX;
 
-                array2[1, 0] = num2;
-                array2[1, 1] = num3;
-                array2[1, 2] = num7;
-                array2[2, 0] = num4;
-                array2[2, 1] = num5;
-                array2[2, 2] = num6;
-                double num19 = Determinant3(array2);
-                array2[0, 0] = (double)length;
-                array2[0, 1] = num;
-                array2[0, 2] = num4;
-                array2[1, 0] = num;
-                array2[1, 1] = num4;
-                array2[1, 2] = num5;
-                array2[2, 0] = num2;
-                array2[2, 1] = num3;
-                array2[2, 2] = num7;
-                double num20 = Determinant3(array2);
-                a = num20 / num17;
-                b = num19 / num17;
-                c = num18 / num17;
-                ys = (4.0 * a * c - Math.Pow(b, 2.0)) / (4.0 * a);
-                xs = -b / (2.0 * a);
-            }
+            matrix[1, 0] = sumY;
+            matrix[1, 1] = sumXY;
+            matrix[1, 2] = sumXXY;
+            matrix[2, 0] = sumXX;
+            matrix[2, 1] = sumXXX;
+            matrix[2, 2] = sumXXXX;
+            double detB = Determinant3(matrix);
+            matrix[0, 0] = length;
+            matrix[0, 1] = sumX;
+            matrix[0, 2] = sumXX;
+            matrix[1, 0] = sumX;
+            matrix[1, 1] = sumXX;
+            matrix[1, 2] = sumXXX;
+            matrix[2, 0] = sumY;
+            matrix[2, 1] = sumXY;
+            matrix[2, 2] = sumXXY;
+            double detA = Determinant3(matrix);
+            a = detA / det;
+            b = detB / det;
+            c = detC / det;
+            ys = (4.0 * a * c - Math.Pow(b, 2.0)) / (4.0 * a);
+            xs = -b / (2.0 * a);
 
         }
 
