@@ -406,7 +406,7 @@ Public Class StarExtractor
     ''' Returns the current list of selected stars
     ''' </summary>
     ''' <returns>The selected starts, presumably sorted by FWHM_IMAGE</returns>
-    Public ReadOnly Property SelectdStars As List(Of star)
+    Public ReadOnly Property SelectedStars As List(Of star)
         Get
             Return selectedStars_
         End Get
