@@ -61,4 +61,54 @@ Partial Class Form1
   Friend WithEvents GroupBox2 As System.Windows.Forms.GroupBox
   Friend WithEvents cmbCatalogs As System.Windows.Forms.ComboBox
   Friend WithEvents Label13 As System.Windows.Forms.Label
+  Friend WithEvents GroupBox4 As System.Windows.Forms.GroupBox
+  Friend WithEvents GroupBox3 As System.Windows.Forms.GroupBox
+  Friend WithEvents toolTrace As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolResultsToCSV As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolCatalogToCSV As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+  Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
+  Friend WithEvents toolCatalogServer As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents ToolServer As System.Windows.Forms.ToolStripComboBox
+  Friend WithEvents ToolStripAstrometryServer As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents ToolAstrometryServer As System.Windows.Forms.ToolStripComboBox
+  Friend WithEvents Label9 As System.Windows.Forms.Label
+  Friend WithEvents lblWCSStat As System.Windows.Forms.Label
+  Friend WithEvents btnClearTb0 As System.Windows.Forms.Button
+  Friend WithEvents btnClearTb1 As System.Windows.Forms.Button
+  Friend WithEvents btnClearTb2 As System.Windows.Forms.Button
+  Friend WithEvents cbSDSSStarsOnly As System.Windows.Forms.CheckBox
+  Friend WithEvents ToolStripMenuItem2 As System.Windows.Forms.ToolStripSeparator
+  Friend WithEvents InfoToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents btnReset As System.Windows.Forms.Button
+  Friend WithEvents ImageList1 As System.Windows.Forms.ImageList
+  Friend WithEvents ToolStripMenuItem3 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents EnglishToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents GermanToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolViews As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolRegressionViews As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents RGRegression As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents RBRegression As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents ImageToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolImageR As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolImageG As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolImageB As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolShowWCS As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents ToolShowStarStrings As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents ImageList2 As System.Windows.Forms.ImageList
+  Friend WithEvents toolShowCatalog As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents ContextMenuStrip1 As System.Windows.Forms.ContextMenuStrip
+  Friend WithEvents toolSolveFile As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents ToolStripMenuItem4 As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents LatitudeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents tbLatitude As System.Windows.Forms.ToolStripTextBox
+  Friend WithEvents ExtinctionToolStrip As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents toolRExtinction As System.Windows.Forms.ToolStripTextBox
+  Friend WithEvents toolGExtinction As System.Windows.Forms.ToolStripTextBox
+  Friend WithEvents toolBExtinction As System.Windows.Forms.ToolStripTextBox
+  Friend WithEvents toolSetDefaultExtinction As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents RecentSolutionsToolStrip As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents HelpToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents pnlHelpExtinction As System.Windows.Forms.Panel
+
 End Class
