@@ -266,9 +266,9 @@ Partial Public Class Form1
             Exit Sub
         End If
 
-        magnitudeOffsets(0) = getOffseteAverag(RgMagOffset, magnitudeErrors(0))
-        magnitudeOffsets(1) = getOffseteAverag(RbMagOffset, magnitudeErrors(1))
-        magnitudeOffsets(2) = getOffseteAverag(BgMagOffset, magnitudeErrors(2))
+        magnitudeOffsets(0) = getOffsetAverage(RgMagOffset, magnitudeErrors(0))
+        magnitudeOffsets(1) = getOffsetAverage(RbMagOffset, magnitudeErrors(1))
+        magnitudeOffsets(2) = getOffsetAverage(BgMagOffset, magnitudeErrors(2))
 
         If Trace Then
             GoodStars.Close()
@@ -474,19 +474,19 @@ Partial Public Class Form1
     ''' deviation 0.567) and 0.1 and 0.3 in the second, giving 0.2 with error 0. Identical values
     ''' are all kept because the test uses &lt;=. An empty list throws in Average.
     ''' </summary>
-    Private Function getOffseteAverag(ByVal offsetCollection As List(Of Double), ByRef magErr As Double) As Double
+    Private Function getOffsetAverage(ByVal offsetCollection As List(Of Double), ByRef magErr As Double) As Double
         Dim dataArray() As Double = offsetCollection.ToArray
         Dim iterated As New List(Of Double)
         For iter As Integer = 0 To 1
             iterated.Clear()
             Dim deviation As Double = stdDev(dataArray)
-            getOffseteAverag = dataArray.Average
+            getOffsetAverage = dataArray.Average
             For Each d As Double In dataArray
-                If Abs(d - getOffseteAverag) <= deviation Then iterated.Add(d)
+                If Abs(d - getOffsetAverage) <= deviation Then iterated.Add(d)
             Next
             dataArray = iterated.ToArray
         Next
-        getOffseteAverag = dataArray.Average
+        getOffsetAverage = dataArray.Average
         magErr = stdDev(dataArray)
 
     End Function

@@ -210,16 +210,16 @@ Partial Public Class Form1
         wf.exec()
     End Sub
 
-    Private Sub enableControls(enabeling As Boolean)
+    Private Sub enableControls(enabling As Boolean)
         For i As Integer = 0 To 2
-            fileSelectButtons(i).Enabled = enabeling
-            fileTextBoxes(i).Enabled = enabeling
+            fileSelectButtons(i).Enabled = enabling
+            fileTextBoxes(i).Enabled = enabling
         Next
-        btnEvaluation.Enabled = enabeling
-        btnSearch.Enabled = enabeling
-        tbRa.Enabled = enabeling
-        tbDec.Enabled = enabeling
-        If enabeling Then
+        btnEvaluation.Enabled = enabling
+        btnSearch.Enabled = enabling
+        tbRa.Enabled = enabling
+        tbDec.Enabled = enabling
+        If enabling Then
             Me.Cursor = Cursors.Default
         Else
             Me.Cursor = Cursors.WaitCursor
@@ -662,19 +662,19 @@ Partial Public Class Form1
     ''' current order.
     ''' </summary>
     Private Sub toolResultsToCSV_Click(sender As Object, e As EventArgs) Handles toolResultsToCSV.Click
-        Dim CVSfilename As String = String.Empty
+        Dim CSVfilename As String = String.Empty
         With SaveFileDialog1
             .Title = "Save results"
             If .ShowDialog = Windows.Forms.DialogResult.OK Then
-                CVSfilename = .FileName
+                CSVfilename = .FileName
             Else
                 Exit Sub
             End If
         End With
 
         Dim dv As DataView = CType(dgv.DataSource, DataView)
-        If File.Exists(CVSfilename) Then File.Delete(CVSfilename)
-        Using sw As New StreamWriter(CVSfilename, False)
+        If File.Exists(CSVfilename) Then File.Delete(CSVfilename)
+        Using sw As New StreamWriter(CSVfilename, False)
             Dim row As List(Of String) = New List(Of String)
             For Each dc As DataColumn In dv.Table.Columns
                 row.Add(dc.ColumnName)
@@ -693,17 +693,17 @@ Partial Public Class Form1
     End Sub
 
     Private Sub toolCatalogToCSV_Click(sender As Object, e As EventArgs) Handles toolCatalogToCSV.Click
-        Dim CVSfilename As String = String.Empty
+        Dim CSVfilename As String = String.Empty
         With SaveFileDialog1
             .Title = "Save catalog " & catalogFilename
             If .ShowDialog = Windows.Forms.DialogResult.OK Then
-                CVSfilename = .FileName
+                CSVfilename = .FileName
             Else
                 Exit Sub
             End If
         End With
 
-        Using sw As New StreamWriter(CVSfilename, False)
+        Using sw As New StreamWriter(CSVfilename, False)
             Dim row As List(Of String) = New List(Of String)
             For Each dc As DataColumn In catalog.Table.Columns
                 row.Add(dc.ColumnName)

@@ -696,14 +696,14 @@ Public Class FormImage
 
 					Dim iX As Double
 					Dim iY As Double
-					LineFrameInsersect(cutFrameExt.Width / 2, cutFrameExt.Height / 2, P1x, P1y, cutFrameExt, iX, iY)
+					LineFrameIntersect(cutFrameExt.Width / 2, cutFrameExt.Height / 2, P1x, P1y, cutFrameExt, iX, iY)
 
 					Dim Pv = .ImageToView(New PointF(iX, iY))
 					' Each compass line runs from the reference pixel CRPIX to the outer image
 					' edge.
 					g.DrawLine(Pens.Red, cv, Pv)
 
-					LineFrameInsersect(cutFrameInt.X + cutFrameInt.Width / 2, cutFrameInt.Y + cutFrameInt.Height / 2, P1x, P1y, cutFrameInt, iX, iY)
+					LineFrameIntersect(cutFrameInt.X + cutFrameInt.Width / 2, cutFrameInt.Y + cutFrameInt.Height / 2, P1x, P1y, cutFrameInt, iX, iY)
 					Pv = .ImageToView(New PointF(iX, iY))
 					g.DrawString((New String() {"N", "E", "S", "W"})(R), font, Brushes.Red, Pv, format)
 				Next
@@ -712,7 +712,7 @@ Public Class FormImage
 		End Using
 	End Sub
 
-	Private Function LineFrameInsersect(x As Double, y As Double, last_x As Double, last_y As Double, frame As Rectangle, ByRef ix As Double, ByRef iy As Double) As Boolean
+	Private Function LineFrameIntersect(x As Double, y As Double, last_x As Double, last_y As Double, frame As Rectangle, ByRef ix As Double, ByRef iy As Double) As Boolean
 		Dim xmin As Double = frame.X
 		Dim xmax As Double = frame.Right - 1
 		Dim ymin As Double = frame.Y

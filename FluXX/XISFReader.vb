@@ -286,9 +286,9 @@ Public Class XISFReader : Implements IDisposable
 
         ' the method xisf-zlib+sh (and others) interleave bytes
         If compressionMethod.Contains("+sh") And wordLen > 0 And outBuf IsNot Nothing Then
-            Dim unsheufledBuf As Byte() = New Byte(outBuf.Length - 1) {}
-            unshuffle(outBuf, unsheufledBuf, wordLen)
-            outBuf = unsheufledBuf
+            Dim unshuffledBuf As Byte() = New Byte(outBuf.Length - 1) {}
+            unshuffle(outBuf, unshuffledBuf, wordLen)
+            outBuf = unshuffledBuf
         End If
         Return outBuf
     End Function

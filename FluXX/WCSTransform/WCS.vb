@@ -746,13 +746,13 @@ Namespace WCSTransform
         Friend Shared Function SexagesimalToDouble(ByVal sx As String) As Double
 
             Dim sx_ As String = sx
-            Dim seperator As String() = New String(3) {}
-            seperator(0) = "°"
-            seperator(1) = "'"
-            seperator(2) = """"
-            seperator(3) = ":"
+            Dim separator As String() = New String(3) {}
+            separator(0) = "°"
+            separator(1) = "'"
+            separator(2) = """"
+            separator(3) = ":"
 
-            For Each c As Char In seperator
+            For Each c As Char In separator
                 sx_ = sx_.Replace(CStr(c), " ")
             Next
 
