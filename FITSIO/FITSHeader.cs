@@ -32,12 +32,12 @@ namespace FITSIO
     /// of any collection of 2880 bytes subsequent of the file.
     /// BITPIX card defines the kind of binary data the array is made up of. It is related to the
     /// number of bytes per data unit as follows:
-    /// 8 8-bit (radcm, 1 byte per radcm)
-    /// 16 16-bit (2 bytes per radcm)
-    /// -16 16-bit unsigned (2 bytes per radcm)
-    /// 32 32-bit (4 bytes per radcm)
-    /// -32 32-bit float (4 bytes per radcm)
-    /// -64 64-bit float (8 bytes per radcm)
+    /// 8 8-bit (pixel, 1 byte per pixel)
+    /// 16 16-bit (2 bytes per pixel)
+    /// -16 16-bit unsigned (2 bytes per pixel)
+    /// 32 32-bit (4 bytes per pixel)
+    /// -32 32-bit float (4 bytes per pixel)
+    /// -64 64-bit float (8 bytes per pixel)
     /// The NAXIS card tells how many dimensions the array has. In this case we have a 2-dimensioned
     /// array.
     /// The NAXIS1 and NAXIS2 cards tell how many elements in each of the two dimensions.
@@ -149,19 +149,19 @@ namespace FITSIO
         /// to the required number of bits per pixel, and NAXIS, set to the number of data axes. The
         /// each of the array dimensions must be specified by adding a card.
         /// </summary>
-        /// <param name="bitbix">bits per FITS element</param>
+        /// <param name="bitpix">bits per FITS element</param>
         /// <param name="naxis">array of dimensions</param>
-        public FITSHeader(BitpixNums bitbix, int[] naxis)
+        public FITSHeader(BitpixNums bitpix, int[] naxis)
         {
             hdu = new List<FITSCard>();
             Add("SIMPLE", true, "File created by 'Orion Imaging Tools'");
-            Add("BITPIX", (int)bitbix, "Bits per data unit");
-            Add("NAXIS", (int)naxis.Length, "The number of data axes");
+            Add("BITPIX", (int)bitpix, "Bits per data unit");
+            Add("NAXIS", naxis.Length, "The number of data axes");
             for (int i = 0; i < naxis.Length; i++)
             {
                 int dim = i + 1;
                 Add("NAXIS" + dim.ToString(),
-                    (int)naxis[i],
+                    naxis[i],
                     "Length of data axis " + dim.ToString());
             }
         }
@@ -217,12 +217,9 @@ namespace FITSIO
             get
             {
                 string[] z = new string[hdu.Count];
-                foreach (FITSCard card in hdu)
+                for (int i = 0; i < hdu.Count; i++)
                 {
-                    for (int i = 0; i < hdu.Count; i++)
-                    {
-                        z[i] = hdu[i].ToString();
-                    }
+                    z[i] = hdu[i].ToString();
                 }
                 return z;
             }
@@ -332,7 +329,7 @@ namespace FITSIO
             {
                 if (IndexOf(Key) > -1)
                 {
-                    throw new Exception("Key &K does already exist: ".Replace("&K", Key));
+                    throw new Exception(Strings.key_does_ex.Replace("&K", Key));
                 }
                 if (Key == "BITPIX")
                     wordLength = Math.Abs((int)Value) >> 3;
@@ -665,7 +662,7 @@ namespace FITSIO
             hdu = readHDU(rdr);
             if (!valid)
             {
-                throw new Exception("Invalid header");
+                throw new Exception(Strings.invalid_h);
             }
         }
 
@@ -681,7 +678,7 @@ namespace FITSIO
             hdu = readHDU(rdr);
             if (!valid)
             {
-                throw new Exception("Invalid header");
+                throw new Exception(Strings.invalid_h);
             }
         }
 
@@ -698,7 +695,7 @@ namespace FITSIO
             hdu = readHDU(rdr);
             if (!valid)
             {
-                throw new Exception("Invalid header");
+                throw new Exception(Strings.invalid_h);
             }
         }
         public long Seek(FITSStreamSeek seekTo)
@@ -708,7 +705,7 @@ namespace FITSIO
                 hdrLength = ((hdrLength + 35) / 36) * 36;
             if (stream == null)
             {
-                throw new Exception("Header has no reader or writer attached");
+                throw new Exception(Strings.no_rw);
             }
             switch (seekTo)
             {
@@ -722,7 +719,7 @@ namespace FITSIO
 
                     if (ix > stream.Length)
                     {
-                        throw new Exception("Seek position is beyond the length of the stream");
+                        throw new Exception(Strings.seek_err);
                     }
                     stream.Position = ix;
                     break;
@@ -733,7 +730,7 @@ namespace FITSIO
                     ix = startOfHDU + hdrLength * 80;
                     if (ix > stream.Length)
                     {
-                        throw new Exception("Seek position is beyond the length of the stream");
+                        throw new Exception(Strings.seek_err);
                     }
                     stream.Position = ix;
                     break;
@@ -764,7 +761,7 @@ namespace FITSIO
             }
             else
             {
-                throw new Exception("Key does not exist: " + key);
+                throw new Exception(Strings.key_not_ex + key);
             }
         }
 
@@ -799,7 +796,7 @@ namespace FITSIO
             }
             else
             {
-                throw new Exception("Key does not exist: " + key);
+                throw new Exception(Strings.key_not_ex + key);
             }
         }
 
@@ -865,7 +862,7 @@ namespace FITSIO
         {
             if (rdr == null)
             {
-                throw new Exception("Header has no reader attached");
+                throw new Exception(Strings.no_reader);
             }
             long strt = rdr.BaseStream.Position;
             bool isEnd = false;

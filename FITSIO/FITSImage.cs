@@ -667,7 +667,7 @@ namespace FITSIO {
                         case "Int32[]":
                             // Integer array
                             int[] ia = (int[])imagearray;
-                            float iascale = 1.0f / 65535.0f;
+                            float iascale = 1.0f / (float)NORM;
 
                             int index1 = 0;
                             for (int j = 0; j < naxis2; j++)
@@ -723,7 +723,7 @@ namespace FITSIO {
                         case "Int32[,]":
                             // Integer array
                             int[,] ia = (int[,])imagearray;
-                            float iascale = 1.0f / 65535.0f;
+                            float iascale = 1.0f / (float)NORM;
 
                             for (int j = 0; j < naxis2; j++)
                             {
