@@ -29,8 +29,8 @@ Public Class FormImage
 	Private Sub FormImage_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
 		' Saved with the current culture and read back with CDbl, which also uses the current
 		' culture.
-		SaveSetting("FluXX", "Settings", "TARGET_BKG", imageTarget.ToString)
-		SaveSetting("FluXX", "Settings", "SHADOWS_CLIP", imageShadows.ToString)
+		SaveSetting(Form1.applId, "Settings", "TARGET_BKG", imageTarget.ToString)
+		SaveSetting(Form1.applId, "Settings", "SHADOWS_CLIP", imageShadows.ToString)
 	End Sub
 
 	Private Sub FormImage_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
@@ -103,8 +103,8 @@ Public Class FormImage
 			btnStarPos.Enabled = True
 		End If
 
-		imageTarget = CDbl(GetSetting("FluXX", "Settings", "TARGET_BKG", (0.25).ToString))
-		imageShadows = CDbl(GetSetting("FluXX", "Settings", "SHADOWS_CLIP", (-2.8).ToString))
+		imageTarget = CDbl(GetSetting(Form1.applId, "Settings", "TARGET_BKG", ScreenTransferFunction.TARGET_BKG.ToString))
+		imageShadows = CDbl(GetSetting(Form1.applId, "Settings", "SHADOWS_CLIP", ScreenTransferFunction.SHADOWS_CLIP.ToString))
 		' The trackbars hold shadows times 10 (range -100..0) and target times 100 (range 0..100),
 		' so stored settings must stay within -10..0 and 0..1.
 		trkShadows.Value = CInt(imageShadows * 10)
@@ -872,7 +872,7 @@ Public Class FormImage
 	End Sub
 
 	Private Sub lblTargetDefault_Click(sender As Object, e As EventArgs) Handles lblTargetDefault.Click
-		imageTarget = 0.25
+		imageTarget = ScreenTransferFunction.TARGET_BKG
 		trkTarget.Value = CInt(imageTarget * 100)
 		If img IsNot Nothing Then
 			vbx.Render(New ScreenTransferFunction(img, imageShadows, imageTarget))
@@ -881,8 +881,7 @@ Public Class FormImage
 	End Sub
 
 	Private Sub lblShadowsDefault_Click(sender As Object, e As EventArgs) Handles lblShadowsDefault.Click
-		' This default must match the one in setImageInfo (-2.8), as must 0.25 for the target.
-		imageShadows = -2.8
+		imageShadows = ScreenTransferFunction.SHADOWS_CLIP
 		trkShadows.Value = CInt(imageShadows * 10)
 		If img IsNot Nothing Then
 			vbx.Render(New ScreenTransferFunction(img, imageShadows, imageTarget))
