@@ -254,9 +254,9 @@ Public Class XISFReader : Implements IDisposable
     Private Function decompress(inBuf As Byte(), wordLen As Integer, compressionMethod As String, outBufferLen As Integer) As Byte()
 
         Dim outBuf As Byte() = Nothing
-        ' methodIndex is the first part of the compressionMethod
-        Dim methodIndex As String = Split(compressionMethod, ":")(0)
-        If methodIndex.StartsWith("zlib") Then
+        ' methodName is the first part of the compressionMethod
+        Dim methodName As String = Split(compressionMethod, ":")(0)
+        If methodName.StartsWith("zlib") Then
             Try
                 Using outStream As New MemoryStream()
                     Using inStream As New MemoryStream(inBuf)
@@ -270,14 +270,14 @@ Public Class XISFReader : Implements IDisposable
                 End Using
             Catch ex As Exception
                 outBuf = Nothing
-                MsgBox("Error in decompression sub, method " & methodIndex & vbCrLf & ex.Message)
+                MsgBox("Error in decompression sub, method " & methodName & vbCrLf & ex.Message)
             End Try
-        ElseIf methodIndex.StartsWith("lz4") Then
+        ElseIf methodName.StartsWith("lz4") Then
             Try
                 outBuf = LZ4Codec.Decode(inBuf, 0, inBuf.Length, outBufferLen)
             Catch ex As Exception
                 outBuf = Nothing
-                MsgBox("Error in decompression sub, method " & methodIndex & vbCrLf & ex.Message)
+                MsgBox("Error in decompression sub, method " & methodName & vbCrLf & ex.Message)
             End Try
 
         Else

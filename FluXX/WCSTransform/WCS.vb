@@ -85,7 +85,6 @@ Namespace WCSTransform
             Finally
                 FITS.Close()
             End Try
-            FITS = Nothing
         End Sub
 
         ''' <summary>
@@ -111,16 +110,16 @@ Namespace WCSTransform
             If (valid_) Then
 
                 ' Reading CD Matrix
-                CD1_1_ = CDbl(primaryHDU.getDouble("CD1_1"))
-                CD1_2_ = CDbl(primaryHDU.getDouble("CD1_2"))
-                CD2_1_ = CDbl(primaryHDU.getDouble("CD2_1"))
-                CD2_2_ = CDbl(primaryHDU.getDouble("CD2_2"))
+                CD1_1_ = primaryHDU.getDouble("CD1_1")
+                CD1_2_ = primaryHDU.getDouble("CD1_2")
+                CD2_1_ = primaryHDU.getDouble("CD2_1")
+                CD2_2_ = primaryHDU.getDouble("CD2_2")
 
-                CRPIX1_ = CDbl(primaryHDU.getDouble("CRPIX1"))
-                CRPIX2_ = CDbl(primaryHDU.getDouble("CRPIX2"))
+                CRPIX1_ = primaryHDU.getDouble("CRPIX1")
+                CRPIX2_ = primaryHDU.getDouble("CRPIX2")
 
-                CRVAL1_ = CDbl(primaryHDU.getDouble("CRVAL1"))
-                CRVAL2_ = CDbl(primaryHDU.getDouble("CRVAL2"))
+                CRVAL1_ = primaryHDU.getDouble("CRVAL1")
+                CRVAL2_ = primaryHDU.getDouble("CRVAL2")
 
                 CTYPE1_ = primaryHDU.getString("CTYPE1")
                 CTYPE2_ = primaryHDU.getString("CTYPE2")
@@ -245,7 +244,7 @@ Namespace WCSTransform
                 ' Angle of east in degrees from the +x axis toward +y. Atan2 gives (-180, 180],
                 ' and the correction below moves values under -90 up by 360, e.g. -135 becomes
                 ' 225.
-                pa_east_ = CDbl(Math.Atan2(y - CRPIX2_, x - CRPIX1_) * Deg)
+                pa_east_ = Math.Atan2(y - CRPIX2_, x - CRPIX1_) * Deg
                 If (pa_east_ < -90) Then
                     pa_east_ += 360
                 End If
@@ -256,7 +255,7 @@ Namespace WCSTransform
                 Dim y2 As Double = y_
 
                 ' Same measurement for a step of cdelt2 degrees north of the reference.
-                pa_north_ = CDbl(Math.Atan2(y2 - CRPIX2_, x2 - CRPIX1_) * Deg)
+                pa_north_ = Math.Atan2(y2 - CRPIX2_, x2 - CRPIX1_) * Deg
                 If (pa_north_ < -90) Then
                     pa_north_ += 360
                 End If
@@ -603,7 +602,7 @@ Namespace WCSTransform
         Private Sub loadcoeff(ByVal pHdu As FITSHeader, ByVal OrderIndex As String, ByVal order As Integer, ByRef mat As Double(,))
             ' Square (order+1) by (order+1) matrix indexed [i, j] for u^i v^j. Absent keywords
             ' stay 0, including every term with i + j above the order.
-            mat = CType(Array.CreateInstance(GetType(Double), order + 1, order + 1), Double(,))
+            mat = New Double(order, order) {}
 
             For i = 0 To order
                 For j = 0 To order
@@ -666,7 +665,7 @@ Namespace WCSTransform
         ''' Expects ra and dec in degrees. phic is pi unless the reference point lies exactly at the
         ''' north celestial pole.
         ''' </summary>
-        Private Function tan2pix(ByVal ra As Object, ByVal dec As Object) As Double()
+        Private Function tan2pix(ByVal ra As Double, ByVal dec As Double) As Double()
             ra *= Rad
             dec *= Rad
 
@@ -696,7 +695,7 @@ Namespace WCSTransform
 
         End Function
 
-        Private Function tan2radec(ByVal px As Object, ByVal py As Object) As Double()
+        Private Function tan2radec(ByVal px As Double, ByVal py As Double) As Double()
             Dim rac As Double = CRVAL1 * Rad
             Dim decc As Double = CRVAL2 * Rad
 
@@ -762,7 +761,7 @@ Namespace WCSTransform
                 sx_ = sx_.Replace("  ", " ")
             Loop Until sx_.IndexOf("  ") < 0
 
-            Dim opt As String() = sx_.Trim().Split(CType(" ", Char())(0))
+            Dim opt As String() = sx_.Trim().Split(" "c)
             Dim h As Integer
             Dim ns As Integer
             Dim s As Double
@@ -783,7 +782,7 @@ Namespace WCSTransform
                 End If
                 ' The result is in the unit of the first field, hours for an hour-based RA string
                 ' and degrees for a declination.
-                Return sign * CDbl(Math.Abs(CDbl(h)) + CDbl(ns) / 60.0 + s / 3600.0)
+                Return sign * (Math.Abs(CDbl(h)) + ns / 60.0 + s / 3600.0)
             Else
 
                 Throw New Exception("Not a valid sexagesimal number: " & sx)
