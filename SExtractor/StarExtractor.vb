@@ -646,12 +646,12 @@ Public Class StarExtractor
             writeParmFile = sextractParmFile.LastWriteTime <> assemblyTimeStamp
         End If
         If writeParmFile Then
-            Using rdr As New StreamWriter(sextractParmFilename, False)
-                rdr.WriteLine("# Date " & DateAndTime.Now.ToString)
+            Using writer As New StreamWriter(sextractParmFilename, False)
+                writer.WriteLine("# Date " & DateAndTime.Now.ToString)
                 ' One property name per line makes the extractor output exactly these columns. The
                 ' names must match star field names minus "_" or getVOObjects cannot map them.
                 For Each parm As String In parmList
-                    rdr.WriteLine(parm)
+                    writer.WriteLine(parm)
                 Next
             End Using
             File.SetLastWriteTime(sextractParmFilename, assemblyTimeStamp)
