@@ -125,7 +125,7 @@ namespace Statistics
                         int[] cum_length = getcumulativelengths(source);
                         for (int n = 0; n <= source.Length - 1; n++)
                         {
-                            for (int r = source.Rank - 1; r >= 0; r += -1)
+                            for (int r = source.Rank - 1; r >= 0; r--)
                                 position[r] = n / cum_length[r] % source.GetLength(r);
                             copyArray.SetValue(Copy(source.GetValue(position)), position);
                         }
@@ -244,9 +244,9 @@ namespace Statistics
                 if (aType.GetElementType() == typeof(int))
                 {
                     double mean = int.MinValue;
-                    for (int n = 0, loopTo = a.Length - 1; n <= loopTo; n++)
+                    for (int n = 0; n < a.Length; n++)
                     {
-                        for (int r = a.Rank - 1; r >= 0; r += -1)
+                        for (int r = a.Rank - 1; r >= 0; r--)
                             i[r] = n / cum_length[r] % a.GetLength(r);
                         int val = (int)a.GetValue(i);
                         if (val > mean)
@@ -258,9 +258,9 @@ namespace Statistics
                 else if (aType.GetElementType() == typeof(double))
                 {
                     double mean = double.MinValue;
-                    for (int n = 0, loopTo1 = a.Length - 1; n <= loopTo1; n++)
+                    for (int n = 0; n < a.Length; n++)
                     {
-                        for (int r = a.Rank - 1; r >= 0; r += -1)
+                        for (int r = a.Rank - 1; r >= 0; r--)
                             i[r] = n / cum_length[r] % a.GetLength(r);
                         double val = (double)a.GetValue(i);
                         if (val > mean)
@@ -289,9 +289,9 @@ namespace Statistics
                 if (aType.GetElementType() == typeof(int))
                 {
                     double mean = int.MaxValue;
-                    for (int n = 0, loopTo = a.Length - 1; n <= loopTo; n++)
+                    for (int n = 0; n < a.Length; n++)
                     {
-                        for (int r = a.Rank - 1; r >= 0; r += -1)
+                        for (int r = a.Rank - 1; r >= 0; r--)
                             i[r] = n / cum_length[r] % a.GetLength(r);
                         int val = (int)a.GetValue(i);
                         if (val < mean)
@@ -303,9 +303,9 @@ namespace Statistics
                 else if (aType.GetElementType() == typeof(double))
                 {
                     double mean = double.MaxValue;
-                    for (int n = 0, loopTo1 = a.Length - 1; n <= loopTo1; n++)
+                    for (int n = 0; n < a.Length; n++)
                     {
-                        for (int r = a.Rank - 1; r >= 0; r += -1)
+                        for (int r = a.Rank - 1; r >= 0; r--)
                             i[r] = n / cum_length[r] % a.GetLength(r);
                         double val = (double)a.GetValue(i);
                         if (val < mean)
@@ -463,7 +463,7 @@ namespace Statistics
                 for (int k = 0; k <= n - 1; k++)
                 {
                     double temp = res[resLength - 1];
-                    for (int i = resLength - 1; i >= 1; i += -1)
+                    for (int i = resLength - 1; i >= 1; i--)
                         res[i] = res[i - 1];
                     res[0] = temp;
                 }
@@ -658,9 +658,9 @@ namespace Statistics
             //x2, and y2 are inclusive
 
             double[,] resOut = new double[x2 - x1 + 1, y2 - y1 + 1];
-            for (int x = 0, loopTo = resOut.GetLength(0) - 1; x <= loopTo; x++)
+            for (int x = 0; x < resOut.GetLength(0); x++)
             {
-                for (int y = 0, loopTo1 = resOut.GetLength(1) - 1; y <= loopTo1; y++)
+                for (int y = 0; y < resOut.GetLength(1); y++)
                     resOut[x, y] = mat[x + x1, y + y1];
             }
 
@@ -679,9 +679,9 @@ namespace Statistics
         public static int[,] SubMat(int[,] mat, int x1, int x2, int y1, int y2)
         {
             int[,] resOut = new int[x2 - x1 + 1, y2 - y1 + 1];
-            for (int x = 0, loopTo = resOut.GetLength(0) - 1; x <= loopTo; x++)
+            for (int x = 0; x < resOut.GetLength(0); x++)
             {
-                for (int y = 0, loopTo1 = resOut.GetLength(1) - 1; y <= loopTo1; y++)
+                for (int y = 0; y < resOut.GetLength(1); y++)
                     resOut[x, y] = mat[x + x1, y + y1];
             }
 
@@ -832,9 +832,9 @@ namespace Statistics
             int nRow = mat.GetLength(0);
             int nCol = mat.GetLength(1);
             var transposeRes = new int[nCol, nRow];
-            for (int x = 0, loopTo = nCol - 1; x <= loopTo; x++)
+            for (int x = 0; x < nCol; x++)
             {
-                for (int y = 0, loopTo1 = nRow - 1; y <= loopTo1; y++)
+                for (int y = 0; y < nRow; y++)
                     transposeRes[x, y] = mat[y, x];
             }
 
@@ -846,9 +846,9 @@ namespace Statistics
             int nRow = mat.GetLength(0);
             int nCol = mat.GetLength(1);
             var transposeRes = new double[nCol, nRow];
-            for (int x = 0, loopTo = nCol - 1; x <= loopTo; x++)
+            for (int x = 0; x < nCol; x++)
             {
-                for (int y = 0, loopTo1 = nRow - 1; y <= loopTo1; y++)
+                for (int y = 0; y < nRow; y++)
                     transposeRes[x, y] = mat[y, x];
             }
 
@@ -892,9 +892,9 @@ namespace Statistics
             int[] cum_length = getcumulativelengths(a);
             if (aType == typeof(int))
             {
-                for (int ix = 0, loopTo = a.Length - 1; ix <= loopTo; ix++)
+                for (int ix = 0; ix < a.Length; ix++)
                 {
-                    for (int r = a.Rank - 1; r >= 0; r += -1)
+                    for (int r = a.Rank - 1; r >= 0; r--)
                         cubeposition[r] = ix / cum_length[r] % a.GetLength(r);
                     if ((int)a.GetValue(cubeposition) != 0)
                         myWhere.Add(ix);
@@ -902,11 +902,11 @@ namespace Statistics
             }
             else if (aType == typeof(double))
             {
-                for (int ix = 0, loopTo1 = a.Length - 1; ix <= loopTo1; ix++)
+                for (int ix = 0; ix < a.Length; ix++)
                 {
-                    for (int r = a.Rank - 1; r >= 0; r += -1)
+                    for (int r = a.Rank - 1; r >= 0; r--)
                         cubeposition[r] = ix / cum_length[r] % a.GetLength(r);
-                    if ((double)a.GetValue(cubeposition) != (double)0)
+                    if ((double)a.GetValue(cubeposition) != 0)
                         myWhere.Add(ix);
                 }
             }
@@ -1066,10 +1066,10 @@ namespace Statistics
         private static int[] getcumulativelengths(System.Array a)
         {
             int[] ret = new int[a.Rank];
-            for (int r = 0, loopTo = a.Rank - 1; r <= loopTo; r++)
+            for (int r = 0; r < a.Rank; r++)
             {
                 int clength = 1;
-                for (int rr = r + 1, loopTo1 = a.Rank - 1; rr <= loopTo1; rr++)
+                for (int rr = r + 1; rr < a.Rank; rr++)
                     clength *= a.GetLength(rr);
                 ret[r] = clength;
             }

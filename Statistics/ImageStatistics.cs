@@ -516,7 +516,7 @@ namespace Statistics
 								}
 
 								avg = sumsub / n;
-								sigma = (double)Math.Sqrt(Math.Max(sumsubsqrd / n - Math.Pow(avg, 2), 0));
+								sigma = Math.Sqrt(Math.Max(sumsubsqrd / n - Math.Pow(avg, 2), 0));
 								avg = avg + oldsky;
 								double midpt = ((subloedge + 1 + subhighedge) / 2.0);
 								double delt_ = Math.Round(0.20 * (subhighedge - subloedge)) / 2.0 + 0.25;
